@@ -1614,7 +1614,7 @@ Partial Module ModuleWizard
                     SetWindowLong(hwndDlg, GWL_STYLE, GetWindowLong(hwndDlg, GWL_STYLE) And (Not WS_SYSMENU))
                 End If
 
-                CreateTheButton(hwndDlg, 0, 0, 0, 0, &H40000001, "SolmeNex T.38 Console Backup or Restore Wizard mnbvcxz")
+                CreateTheButton(hwndDlg, 0, 0, 0, 0, &H40000001, ModuleFindWindow.WINDOWTITLE_BACKUP_RESTORE_WIZARD_CHILD)
 
         End Select
 
