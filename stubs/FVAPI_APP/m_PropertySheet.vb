@@ -1,4 +1,3 @@
-Imports System.Runtime.InteropServices
 Namespace FVAPI_APP
     Public Module m_PropertySheet
         Public Const PSN_SETACTIVE As Integer = -200

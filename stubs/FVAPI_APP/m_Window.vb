@@ -1,4 +1,3 @@
-Imports System.Runtime.InteropServices
 Namespace FVAPI_APP
     Public Module m_Window
         Public Const WM_DESTROY As Integer = &H2
