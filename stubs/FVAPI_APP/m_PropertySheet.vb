@@ -1,3 +1,7 @@
+' Stand-in for the maker's FVAPI_APP library, property sheet part: the comctl32 wizard, done as a
+' Windows Forms form. Each page is built from its DIALOGEX template in the resource script (.rc)
+' embedded in the program that owns the page's dialog procedure, and gets the messages Windows
+' sends a wizard page.
 Namespace FVAPI_APP
     Public Module m_PropertySheet
         Public Const PSN_SETACTIVE As Integer = -200
@@ -33,13 +37,6 @@ Namespace FVAPI_APP
             Public pfnCallback As PropSheetProc
         End Structure
 
-        Public Function CreatePropertySheetPage(ByRef psp As PROPSHEETPAGE) As IntPtr
-            Throw New NotImplementedException()
-        End Function
-
-        Public Function PropertySheet(ByRef psh As PROPSHEETHEADER) As Integer
-            Throw New NotImplementedException()
-        End Function
         <StructLayout(LayoutKind.Sequential, Pack:=2)>
         Public Structure DLGTEMPLATE
             Public style As Integer
@@ -50,5 +47,48 @@ Namespace FVAPI_APP
             Public cx As Short
             Public cy As Short
         End Structure
+
+        Private ReadOnly CreatedPages As New Dictionary(Of IntPtr, PROPSHEETPAGE)
+
+        Public Function CreatePropertySheetPage(ByRef psp As PROPSHEETPAGE) As IntPtr
+            Dim hPage As New IntPtr(&H7000 + CreatedPages.Count + 1)
+            CreatedPages(hPage) = psp
+            Return hPage
+        End Function
+
+        ''' <summary>
+        ''' Shows the wizard until it is finished (returns 1) or cancelled (returns 0). The sheet
+        ''' callback gets PSCB_PRECREATE with the sheet's template, which it may change, and
+        ''' PSCB_INITIALIZED once the sheet window exists.
+        ''' </summary>
+        Public Function PropertySheet(ByRef psh As PROPSHEETHEADER) As Integer
+            Dim pages As New List(Of PROPSHEETPAGE)
+            For i As Integer = 0 To psh.nPages - 1
+                pages.Add(CreatedPages(psh.phpage(i)))
+            Next
+
+            Dim callback As PropSheetProc = Nothing
+            If (psh.dwFlags And PSH_USECALLBACK) <> 0 Then callback = psh.pfnCallback
+
+            ' WS_POPUP, WS_CAPTION, WS_SYSMENU, DS_MODALFRAME
+            Dim template As New DLGTEMPLATE
+            template.style = &H80000000 Or &HC00000 Or WS_SYSMENU Or &H80
+            If callback IsNot Nothing Then
+                Dim ptr As IntPtr = Marshal.AllocHGlobal(Marshal.SizeOf(template))
+                Try
+                    Marshal.StructureToPtr(template, ptr, False)
+                    callback(IntPtr.Zero, PSCB_PRECREATE, ptr)
+                    template = CType(Marshal.PtrToStructure(ptr, GetType(DLGTEMPLATE)), DLGTEMPLATE)
+                Finally
+                    Marshal.FreeHGlobal(ptr)
+                End Try
+            End If
+
+            Using sheet As New WizardSheet(Marshal.PtrToStringUni(psh.pszCaption), pages, psh.nStartPage, template.style, callback)
+                sheet.ShowDialog()
+                Return If(sheet.Finished, 1, 0)
+            End Using
+        End Function
+
     End Module
 End Namespace
