@@ -84,10 +84,15 @@ Namespace FVAPI_APP
                 End Try
             End If
 
+            Dim finished As Boolean
             Using sheet As New WizardSheet(Marshal.PtrToStringUni(psh.pszCaption), pages, psh.nStartPage, template.style, callback)
                 sheet.ShowDialog()
-                Return If(sheet.Finished, 1, 0)
+                finished = sheet.Finished
             End Using
+            ' Mono sends the window's destruction to the display with its next events; it is gone
+            ' when this returns, as on Windows.
+            Application.DoEvents()
+            Return If(finished, 1, 0)
         End Function
 
     End Module
