@@ -155,7 +155,7 @@ Namespace FVAPI_APP
         End Function
 
         Public Shared Function Name(ByVal w As IntPtr) As String
-            Return Run(Function(display) FetchName(display, Named(display, w)), "")
+            Return Run(Function(display) FetchName(display, w), "")
         End Function
 
         ''' <summary>
