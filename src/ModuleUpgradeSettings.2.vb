@@ -1585,9 +1585,9 @@ Partial Module ModuleUpgradeSettings
         Dim SdrAddress As String
 
         SdrAddress = m_INIfiles.ReadIniMultiString("Mail2Fax_BuiltIn", "SdrAddress", "", path_IniFile_old)
-        ' Unlike the Cover Pages address, this key is written even when empty, because Replace on
-        ' an empty string gives an empty string.
-        m_INIfiles.WritePrivateProfileString("Mail2Fax", "SdrAddress", Replace(SdrAddress, vbNewLine, "\n"), path_IniFile)
+        ' Unlike the Cover Pages address, this key is written even when empty. Replace gives Nothing
+        ' for an empty string, which would delete the key, so "" is appended.
+        m_INIfiles.WritePrivateProfileString("Mail2Fax", "SdrAddress", Replace(SdrAddress, vbNewLine, "\n") & "", path_IniFile)
 
         '----
         If m_INIfiles.GetPrivateProfileInt("Mail2Fax_BuiltIn", "Mail2FaxLogEnabled", 0, path_IniFile_old) Then

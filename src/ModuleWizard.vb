@@ -2014,8 +2014,8 @@ Partial Module ModuleWizard
                     End If
                     ShellCopyFileFolder(IO.Path.Combine(params.m_restore.m_folder, "Language"), path_AppData, False, False, True, True, True, True)
                 End If
-                If hwndProgressBar <> IntPtr.Zero Then SendMessage(hwndProgressBar, 1026, SendMessage(hwndProgressBar, 1032, 0, 0) + 1, 0) 'progress bar
             End If
+            If hwndProgressBar <> IntPtr.Zero Then SendMessage(hwndProgressBar, 1026, SendMessage(hwndProgressBar, 1032, 0, 0) + 1, 0) 'progress bar
 
         End If
 

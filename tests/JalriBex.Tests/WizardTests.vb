@@ -211,6 +211,7 @@ Public Class WizardTests
         Directory.CreateDirectory(empty)
         File.WriteAllText(Path.Combine(backup, "settings.ini"), "[Options]" & vbCrLf & "displayname=Restored" & vbCrLf)
         File.WriteAllText(Path.Combine(backup, "fax", "old.tif"), "old fax")
+        Dim bar As ProgressBar = Nothing
 
         driver.WaitFor(JalriBex.ModuleWizard.Page_Welcome_Text_Main)
         driver.Click(WizardDriver.ID_NEXT, True)
@@ -231,6 +232,7 @@ Public Class WizardTests
         driver.Click(WizardDriver.ID_NEXT, True)
         driver.WaitFor(JalriBex.ModuleWizard.Page_RestoreOptions_Option_Settings)
         driver.Act(Sub()
+                       bar = CType(WizardDriver.PageControl(1078), ProgressBar)
                        For Each id As Integer In {JalriBex.ModuleWizard.Page_RestoreOptions_Option_LicenseKey, JalriBex.ModuleWizard.Page_RestoreOptions_Option_IncomingMethods, JalriBex.ModuleWizard.Page_RestoreOptions_Option_OutgoingMethods, JalriBex.ModuleWizard.Page_RestoreOptions_Option_Mail2FaxRules, JalriBex.ModuleWizard.Page_RestoreOptions_Option_Database, JalriBex.ModuleWizard.Page_RestoreOptions_Option_SentFaxes}
                            Assert.False(WizardDriver.PageControl(id).Enabled, "box " & id & " is on for an item the backup lacks")
                        Next
@@ -247,6 +249,9 @@ Public Class WizardTests
         driver.WaitFor(JalriBex.ModuleWizard.Page_RestoreCompleted_Contents)
         driver.Act(Sub()
                        Assert.Equal("Settings" & vbNewLine & "Received Faxes", Text(JalriBex.ModuleWizard.Page_RestoreCompleted_Contents))
+                       ' Settings 3 steps (with no Language folder too), received faxes 1, access 1.
+                       Assert.Equal(5, bar.Maximum)
+                       Assert.Equal(5, bar.Value)
                        Assert.Equal(backup, JalriBex.ModuleWizard.params.m_restore.m_folder)
                    End Sub)
         driver.Click(WizardDriver.ID_FINISH, True)
