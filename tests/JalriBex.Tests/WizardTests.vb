@@ -5,12 +5,11 @@
 Public Class WizardTests
     Implements IDisposable
 
-    Private Const KEY_BASE As String = "SOFTWARE\SolmeNex\T38Console\"
-    Private ReadOnly root As String = Path.Combine(Path.GetTempPath(), "JalriBexWizard" & Guid.NewGuid().ToString("N"))
+    Private ReadOnly sandbox As New WizardSandbox
+    Private ReadOnly root As String = sandbox.Root
     Private ReadOnly install As String = Path.Combine(root, "install")
-    Private ReadOnly data As String = Path.Combine(root, "data")
+    Private ReadOnly data As String = sandbox.Data
     Private ReadOnly settingsFile As String = Path.Combine(Path.GetDirectoryName(GetType(JalriBex.ModuleWizard).Assembly.Location), "T38Console.ini")
-    Private ReadOnly keysBefore As New List(Of String)
     Private ReadOnly driver As New WizardDriver
 
     Public Sub New()
@@ -25,18 +24,11 @@ Public Class WizardTests
         File.WriteAllText(Path.Combine(data, "log\solmenex.mdb"), "database")
         File.WriteAllText(Path.Combine(data, "fax", "in1.tif"), "received")
         File.WriteAllText(Path.Combine(data, "faxout", "out1.tif"), "sent")
-        For Each key As String In {"IncomingMethods", "OutgoingMethods", "Mail2Fax"}
-            If IsRegistryKeyExists(HKEY_LOCAL_MACHINE, KEY_BASE & key, False, True) Then keysBefore.Add(key)
-        Next
-        JalriBex.ModuleWizard.params = New JalriBex.ModuleWizard.WizardOptions
     End Sub
 
     Public Sub Dispose() Implements IDisposable.Dispose
-        For Each key As String In {"IncomingMethods", "OutgoingMethods", "Mail2Fax"}
-            If Not keysBefore.Contains(key) Then SHDeleteKey(HKEY_LOCAL_MACHINE, KEY_BASE & key)
-        Next
         File.Delete(settingsFile)
-        Directory.Delete(root, True)
+        sandbox.Dispose()
     End Sub
 
     Private Sub WriteSettings(Optional ByVal language As String = "")
@@ -116,7 +108,9 @@ Public Class WizardTests
     <Fact>
     Public Sub BackUpEverything()
         WriteSettings()
-        SetRegValue("IncomingMethods", "MaxID", "1")
+        Using key As Microsoft.Win32.RegistryKey = WizardSandbox.Key("IncomingMethods")
+            key.SetValue("MaxID", "1")
+        End Using
         Dim backups As String = Path.Combine(root, "backups")
         Directory.CreateDirectory(backups)
         Dim bar As ProgressBar = Nothing
@@ -150,9 +144,9 @@ Public Class WizardTests
         For Each name As String In {"settings.ini", "EmailTemplates.ini", "Language/en-GB/T38Backup.ini", "IncomingMethods_conf.dat", "solmenex.mdb", "fax/in1.tif", "faxout/out1.tif"}
             Assert.True(File.Exists(Path.Combine(folder, name)), name & " was not backed up")
         Next
-        ' No key, so no licence and nothing for keys that do not exist.
+        ' No key, so no licence; a registry key is saved only where it exists.
         Assert.False(File.Exists(Path.Combine(folder, "License.ini")))
-        Assert.False(File.Exists(Path.Combine(folder, "Mail2Fax_conf.dat")))
+        Assert.Equal(WizardSandbox.KeyExists("Mail2Fax"), File.Exists(Path.Combine(folder, "Mail2Fax_conf.dat")))
     End Sub
 
     <Fact>
@@ -260,12 +254,6 @@ Public Class WizardTests
         Assert.Equal("Restored", ReadIni("Options", "displayname", "", Path.Combine(data, "settings.ini")))
         Assert.True(File.Exists(Path.Combine(data, "fax", "old.tif")))
         Assert.Equal("database", File.ReadAllText(Path.Combine(data, "log\solmenex.mdb")))
-    End Sub
-
-    Private Sub SetRegValue(ByVal key As String, ByVal name As String, ByVal value As String)
-        Using regKey As Microsoft.Win32.RegistryKey = Microsoft.Win32.Registry.LocalMachine.CreateSubKey(KEY_BASE & key)
-            regKey.SetValue(name, value)
-        End Using
     End Sub
 
 End Class
