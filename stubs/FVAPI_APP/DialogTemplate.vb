@@ -10,11 +10,9 @@ Namespace FVAPI_APP
         Private Const UNIT_Y As Double = 1.875
 
         Private Shared ReadOnly Styles As New Dictionary(Of String, Integer)(StringComparer.OrdinalIgnoreCase) From {
-            {"WS_VISIBLE", &H10000000}, {"WS_DISABLED", &H8000000}, {"WS_CHILD", &H40000000}, {"WS_TABSTOP", &H10000},
-            {"WS_GROUP", &H20000}, {"WS_BORDER", &H800000}, {"WS_VSCROLL", &H200000},
+            {"WS_VISIBLE", &H10000000}, {"WS_CHILD", &H40000000}, {"WS_TABSTOP", &H10000}, {"WS_BORDER", &H800000},
             {"BS_PUSHBUTTON", 0}, {"BS_AUTOCHECKBOX", 3}, {"BS_AUTORADIOBUTTON", 9},
-            {"SS_LEFT", 0}, {"ES_MULTILINE", 4}, {"ES_AUTOHSCROLL", &H80}, {"ES_READONLY", &H800},
-            {"CBS_DROPDOWNLIST", 3}, {"PBS_SMOOTH", 1}}
+            {"SS_LEFT", 0}, {"ES_AUTOHSCROLL", &H80}, {"CBS_DROPDOWNLIST", 3}}
 
         Private Shared ReadOnly Cache As New Dictionary(Of Reflection.Assembly, Dictionary(Of Integer, DialogTemplate))
 
@@ -33,18 +31,15 @@ Namespace FVAPI_APP
                 Select Case ClassName.ToLowerInvariant()
                     Case "button"
                         Select Case Style And &HF
-                            Case 2, 3
+                            Case 3
                                 ctl = New CheckBox
-                            Case 4, 9
+                            Case 9
                                 ctl = New RadioButton
                             Case Else
                                 ctl = New Button
                         End Select
                     Case "edit"
-                        Dim edit As New TextBox
-                        edit.Multiline = (Style And &H4) <> 0
-                        edit.ReadOnly = (Style And &H800) <> 0
-                        ctl = edit
+                        ctl = New TextBox
                     Case "combobox"
                         Dim combo As New ComboBox
                         If (Style And 3) = 3 Then combo.DropDownStyle = ComboBoxStyle.DropDownList
@@ -57,7 +52,6 @@ Namespace FVAPI_APP
                 ctl.Text = Text
                 ctl.Bounds = Bounds
                 ctl.Visible = (Style And &H10000000) <> 0
-                ctl.Enabled = (Style And &H8000000) = 0
                 Return ctl
             End Function
         End Class
@@ -98,7 +92,7 @@ Namespace FVAPI_APP
                         m = control.Match(line)
                         If m.Success AndAlso current IsNot Nothing Then
                             Dim item As New Item
-                            item.Text = m.Groups(1).Value.Replace("""""", """").Replace("\n", vbCrLf)
+                            item.Text = m.Groups(1).Value.Replace("""""", """")
                             item.Id = CInt(m.Groups(2).Value)
                             item.ClassName = m.Groups(3).Value
                             item.Style = ParseStyle(m.Groups(4).Value)
@@ -115,13 +109,7 @@ Namespace FVAPI_APP
             Dim style As Integer = 0
             For Each part As String In text.Split("|"c)
                 Dim token As String = part.Trim()
-                If Styles.ContainsKey(token) Then
-                    style = style Or Styles(token)
-                ElseIf token.StartsWith("0x", StringComparison.OrdinalIgnoreCase) Then
-                    style = style Or Convert.ToInt32(token.Substring(2), 16)
-                ElseIf IsNumeric(token) Then
-                    style = style Or CInt(token)
-                End If
+                If Styles.ContainsKey(token) Then style = style Or Styles(token)
             Next
             Return style
         End Function
