@@ -91,9 +91,10 @@ Public Class WizardTests
     Public Sub StartClosesARunningConsole()
         WriteSettings()
         Dim console As New Form
-        console.Text = "Fax Voip T.38 Console"
+        console.Text = "Running console"
         Dim child As New Button
-        child.Text = "Fax Voip T.38 Console mnbvcxz"
+        child.Text = CStr(GetType(JalriBex.ModuleWizard).Assembly.GetType("JalriBex.ModuleFindWindow") _
+            .GetField("WINDOWTITLE_CONSOLE_CHILD", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Static).GetValue(Nothing))
         child.Visible = False
         console.Controls.Add(child)
         console.Show()
