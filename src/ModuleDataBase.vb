@@ -156,8 +156,9 @@ Module ModuleDataBase
 
 	Public Sub CorrectBDFilePaths()
 		' Each UPDATE commits on its own, so if a later one fails, the earlier tables keep their
-		' new paths and the exception is swallowed. A rerun yields the same paths unless the data
-		' folder itself contains a marker folder name, because INSTR matches the first occurrence.
+		' new paths, the failed one is rolled back and the exception is swallowed. A rerun yields
+		' the same paths unless the data folder itself contains a marker folder name, because
+		' INSTR matches the first occurrence.
 		Try
 			adoConn.BeginTrans()
 			' INSTR gives the 1-based start of 'faxout\', so RIGHT keeps that folder and
@@ -178,6 +179,12 @@ Module ModuleDataBase
 			adoConn.Execute("UPDATE inbox SET fax_file='" & Replace(ModuleAppSettings.path_AppData, "'", "''") & "\' + RIGHT(fax_file, LEN(fax_file)-INSTR(fax_file, 'fax\')+1) WHERE fax_file  LIKE '%fax\%'")
 			adoConn.CommitTrans()
 		Catch
+			' The failed UPDATE's transaction is rolled back, so it does not stay open on the
+			' shared connection.
+			Try
+				adoConn.RollbackTrans()
+			Catch
+			End Try
 		End Try
 	End Sub
 
@@ -195,6 +202,12 @@ Module ModuleDataBase
 			adoConn.Execute("UPDATE inbox SET fax_file=RIGHT(fax_file, LEN(fax_file)-INSTR(fax_file, 'fax\')+1) WHERE fax_file  LIKE '%fax\%'")
 			adoConn.CommitTrans()
 		Catch
+			' The failed UPDATE's transaction is rolled back, so it does not stay open on the
+			' shared connection.
+			Try
+				adoConn.RollbackTrans()
+			Catch
+			End Try
 		End Try
 	End Sub
 

@@ -430,9 +430,9 @@ continue2:
             Next
         End If
 
-        ' The comparison is made against the upper-cased, semicolon form of the input, not the
-        ' caller's string.
-        If new_extensions = current_extensions Then
+        ' The comparison is made against the caller's string, so lowercase or commas count as a
+        ' change.
+        If new_extensions = str_extensions Then
             Return False
         End If
 

@@ -727,6 +727,17 @@ Partial Module ModuleWizard
                                 params.m_backup.m_folder = txt
                             End If
 
+                            ' The backup folder is made here, so a place where it cannot be made
+                            ' is refused before the copy starts instead of ending in a backup
+                            ' reported as made with nothing in it.
+                            Try
+                                IO.Directory.CreateDirectory(IO.Path.Combine(params.m_backup.m_location, params.m_backup.m_folder))
+                            Catch
+                                MsgBox(strL_Page_BackupPathAndName_Msg_Text_InvalidFolder, MsgBoxStyle.Exclamation, strL_Page_BackupPathAndName_Msg_Caption_InvalidFolder)
+                                SetWindowLong(hwndDlg, DWL_MSGRESULT, -1)
+                                Return True
+                            End Try
+
                             ' The path and name controls are disabled so they cannot change while
                             ' the copy runs. The disabled browse button is also the phase flag
                             ' tested at the top of this block.
@@ -1664,7 +1675,8 @@ Partial Module ModuleWizard
 
         'create backup path
         strL_backupFolderPath = IO.Path.Combine(params.m_backup.m_location, params.m_backup.m_folder)
-        ' A failure to create the folder is ignored, and the later steps are still attempted.
+        ' Page 3 has made the folder already and refused a place where it cannot be made. A
+        ' failure here is ignored, and the later steps are still attempted.
         If Not IO.Directory.Exists(strL_backupFolderPath) Then
             Try
                 IO.Directory.CreateDirectory(strL_backupFolderPath)

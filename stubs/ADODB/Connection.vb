@@ -65,6 +65,12 @@ Namespace ADODB
             m_trans = Nothing
         End Sub
 
+        Public Sub RollbackTrans()
+            If m_trans Is Nothing Then Throw New InvalidOperationException("No transaction is active.")
+            m_trans.Rollback()
+            m_trans = Nothing
+        End Sub
+
         ''' <summary>
         ''' Runs one Jet SQL statement that returns no rows.
         ''' </summary>

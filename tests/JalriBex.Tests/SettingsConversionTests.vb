@@ -126,6 +126,7 @@ Public Class SettingsConversionTests
     <InlineData("pdf, tif;PDF", ".PDF;.TIF", True)>
     <InlineData("TIF;.TIFF;tif", ".TIF;.TIFF", True)>
     <InlineData(".TIF;.PDF", ".TIF;.PDF", False)>
+    <InlineData(".pdf,.TIF", ".PDF;.TIF", True)>
     <InlineData(";; ;.T XT", "", True)>
     Public Sub FileExtensions_AreUpperCaseDottedAndUnique(text As String, want As String, changed As Boolean)
         Assert.Equal(changed, JalriBex.ModuleUpgradeSettings.Correct_FileExtensions(text))

@@ -155,6 +155,7 @@ Public Class WizardTests
         WriteSettings()
         Dim backups As String = Path.Combine(root, "backups")
         Directory.CreateDirectory(Path.Combine(backups, "a;b"))
+        File.WriteAllText(Path.Combine(backups, "afile"), "")
         Dim wizard As JalriBex.ModuleWizard.BackupOptions = Nothing
 
         driver.WaitFor(JalriBex.ModuleWizard.Page_Welcome_Text_Main)
@@ -181,7 +182,8 @@ Public Class WizardTests
                                          New String() {Path.Combine(backups, "a;b"), "x", "Invalid folder"},
                                          New String() {backups, "", "Enter folder name"},
                                          New String() {backups, "x/y", "Invalid folder name"},
-                                         New String() {backups, "x\y", "Invalid folder name"}}
+                                         New String() {backups, "x\y", "Invalid folder name"},
+                                         New String() {backups, "afile", "Invalid folder"}}
             driver.SetText(JalriBex.ModuleWizard.Page_BackupPathAndName_Path_WorkingFolder, refusal(0))
             driver.SetText(JalriBex.ModuleWizard.Page_BackupPathAndName_Path_FolderName, refusal(1))
             driver.Click(WizardDriver.ID_NEXT, True)
