@@ -315,7 +315,7 @@ Partial Module ModuleWizard
 
                     Case PSN_SETACTIVE
 
-                        SendMessage(GetParent(hwndDlg), 1136, 0, 2)
+                        SendMessage(GetParent(hwndDlg), PSM_SETWIZBUTTONS, 0, 2)
 
                     Case PSN_WIZNEXT 'PSN_WIZNEXT
                         '------------------------------------------------
@@ -394,7 +394,7 @@ Partial Module ModuleWizard
 
                     Case PSN_SETACTIVE
 
-                        SendMessage(GetParent(hwndDlg), 1136, 0, 3)
+                        SendMessage(GetParent(hwndDlg), PSM_SETWIZBUTTONS, 0, 3)
 
                     Case PSN_WIZNEXT
 
@@ -545,7 +545,7 @@ Partial Module ModuleWizard
 
                     Case PSN_SETACTIVE
 
-                        SendMessage(GetParent(hwndDlg), 1136, 0, 3)
+                        SendMessage(GetParent(hwndDlg), PSM_SETWIZBUTTONS, 0, 3)
 
                     Case PSN_WIZNEXT
 
@@ -615,7 +615,7 @@ Partial Module ModuleWizard
                 ' Folder is the only backup type, so the combo box gets that single entry, has it
                 ' selected, and stays disabled.
                 SendMessage_String(GetDlgItem(hwndDlg, Page_BackupPathAndName_BackupType_Folder), CB_ADDSTRING, 0, strL_Page_BackupPathAndName_BackupType_Folder)
-                SendMessage_String(GetDlgItem(hwndDlg, Page_BackupPathAndName_BackupType_Folder), 333, -1, strL_Page_BackupPathAndName_BackupType_Folder)
+                SendMessage_String(GetDlgItem(hwndDlg, Page_BackupPathAndName_BackupType_Folder), CB_SELECTSTRING, -1, strL_Page_BackupPathAndName_BackupType_Folder)
                 ' The location starts at the desktop; whatever path is in the box must exist when
                 ' Next is pressed.
                 SendMessage_String(GetDlgItem(hwndDlg, Page_BackupPathAndName_Path_WorkingFolder), WM_SETTEXT, 0, Environment.GetFolderPath(Environment.SpecialFolder.DesktopDirectory))
@@ -750,10 +750,10 @@ Partial Module ModuleWizard
                             ' Action_Backup sends these same messages to the sheet when the copy
                             ' ends, with the second argument changed, to restore the earlier
                             ' state. Keep both places in step.
-                            SendMessage(GetParent(hwndDlg), 1136, 0, 0)
+                            SendMessage(GetParent(hwndDlg), PSM_SETWIZBUTTONS, 0, 0)
 
                             If sys_WinVista = True Then
-                                SendMessage(GetParent(hwndDlg), 1163, 0, 16)
+                                SendMessage(GetParent(hwndDlg), PSM_ENABLEWIZBUTTONS, 0, 16)
                             Else
                                 ' Before Vista, the sheet control with ID 2 is disabled directly
                                 ' instead; Action_Backup enables it again when it finishes.
@@ -780,7 +780,7 @@ Partial Module ModuleWizard
 
                     Case PSN_SETACTIVE
 
-                        SendMessage(GetParent(hwndDlg), 1136, 0, 3)
+                        SendMessage(GetParent(hwndDlg), PSM_SETWIZBUTTONS, 0, 3)
 
                 End Select
 
@@ -901,7 +901,7 @@ Partial Module ModuleWizard
 
                     Case PSN_SETACTIVE
 
-                        SendMessage(GetParent(hwndDlg), 1136, 0, 4)
+                        SendMessage(GetParent(hwndDlg), PSM_SETWIZBUTTONS, 0, 4)
 
                         ' Paths longer than i characters are shown as their first three
                         ' characters, "... " and their last i - 4 characters. With the pre-Vista
@@ -1020,7 +1020,7 @@ Partial Module ModuleWizard
 
                     Case PSN_SETACTIVE
 
-                        SendMessage(GetParent(hwndDlg), 1136, 0, 3)
+                        SendMessage(GetParent(hwndDlg), PSM_SETWIZBUTTONS, 0, 3)
 
                     Case PSN_WIZNEXT 'PSN_WIZNEXT
                         '------------------------------------------------
@@ -1228,7 +1228,7 @@ Partial Module ModuleWizard
 
                     Case PSN_SETACTIVE
 
-                        SendMessage(GetParent(hwndDlg), 1136, 0, 3)
+                        SendMessage(GetParent(hwndDlg), PSM_SETWIZBUTTONS, 0, 3)
 
                         'enable / disable checkbox
                         If params.m_restore.m_have_License = True Then
@@ -1330,10 +1330,10 @@ Partial Module ModuleWizard
                                 EnableWindow(GetDlgItem(hwndDlg, Page_RestoreOptions_Option_SentFaxes), False)
                                 EnableWindow(GetDlgItem(hwndDlg, Page_RestoreOptions_Option_ReceivedFaxes), False)
 
-                                SendMessage(GetParent(hwndDlg), 1136, 0, 0)
+                                SendMessage(GetParent(hwndDlg), PSM_SETWIZBUTTONS, 0, 0)
 
                                 If sys_WinVista = True Then
-                                    SendMessage(GetParent(hwndDlg), 1163, 0, 16)
+                                    SendMessage(GetParent(hwndDlg), PSM_ENABLEWIZBUTTONS, 0, 16)
                                 Else
                                     EnableWindow(GetDlgItem(GetParent(hwndDlg), 2), False)
                                 End If
@@ -1420,7 +1420,7 @@ Partial Module ModuleWizard
 
                     Case PSN_SETACTIVE
 
-                        SendMessage(GetParent(hwndDlg), 1136, 0, 4)
+                        SendMessage(GetParent(hwndDlg), PSM_SETWIZBUTTONS, 0, 4)
 
                         ' Same shortening as on page 4, applied to the restore source folder. With
                         ' the Vista limit of 55, an 80-character path shows as 3 + 4 + 51 = 58
@@ -1525,7 +1525,7 @@ Partial Module ModuleWizard
 
                     Case PSN_SETACTIVE
 
-                        SendMessage(GetParent(hwndDlg), 1136, 0, 5)
+                        SendMessage(GetParent(hwndDlg), PSM_SETWIZBUTTONS, 0, 5)
 
                         ' An empty path_App means no installation was found. Otherwise the text
                         ' reports the detected app_Version against the stated minimum.
@@ -1577,7 +1577,7 @@ Partial Module ModuleWizard
             ' may edit it in place. The template has two layouts. The WORD at byte offset 2 tells
             ' them apart: -1 (0xFFFF) marks the extended layout, and any other value the classic
             ' one.
-            Case 2 'PSCB_PRECREATE
+            Case PSCB_PRECREATE
 
                 ' The byte offsets are the same on 32-bit and 64-bit; only the pointer arithmetic
                 ' differs. ToInt32 would overflow on a 64-bit address, so each size gets its own
@@ -1707,7 +1707,7 @@ Partial Module ModuleWizard
 
             End If
             ' The license step counts once, whether or not License.ini was written.
-            If hwndProgressBar <> IntPtr.Zero Then SendMessage(hwndProgressBar, 1026, SendMessage(hwndProgressBar, 1032, 0, 0) + 1, 0) 'progress bar
+            If hwndProgressBar <> IntPtr.Zero Then SendMessage(hwndProgressBar, PBM_SETPOS, SendMessage(hwndProgressBar, PBM_GETPOS, 0, 0) + 1, 0) 'progress bar
         End If
 
         If params.m_backup.m_save_Settings = True Or params.m_backup.m_save_All = True Then
@@ -1719,7 +1719,7 @@ Partial Module ModuleWizard
 
                 End Try
             End If
-            If hwndProgressBar <> IntPtr.Zero Then SendMessage(hwndProgressBar, 1026, SendMessage(hwndProgressBar, 1032, 0, 0) + 1, 0) 'progress bar
+            If hwndProgressBar <> IntPtr.Zero Then SendMessage(hwndProgressBar, PBM_SETPOS, SendMessage(hwndProgressBar, PBM_GETPOS, 0, 0) + 1, 0) 'progress bar
 
             If IO.File.Exists(IO.Path.Combine(path_AppData, "EmailTemplates.ini")) Then
                 Try
@@ -1728,14 +1728,14 @@ Partial Module ModuleWizard
 
                 End Try
             End If
-            If hwndProgressBar <> IntPtr.Zero Then SendMessage(hwndProgressBar, 1026, SendMessage(hwndProgressBar, 1032, 0, 0) + 1, 0) 'progress bar
+            If hwndProgressBar <> IntPtr.Zero Then SendMessage(hwndProgressBar, PBM_SETPOS, SendMessage(hwndProgressBar, PBM_GETPOS, 0, 0) + 1, 0) 'progress bar
 
             If IO.Directory.Exists(IO.Path.Combine(path_AppData, "Language")) Then
                 ' Page 5 looks for a Language subfolder inside the backup folder, so this copy has
                 ' to leave the folder itself there and not only its contents.
                 ShellCopyFileFolder(IO.Path.Combine(path_AppData, "Language"), strL_backupFolderPath, False, False, True, True, True, True)
             End If
-            If hwndProgressBar <> IntPtr.Zero Then SendMessage(hwndProgressBar, 1026, SendMessage(hwndProgressBar, 1032, 0, 0) + 1, 0) 'progress bar
+            If hwndProgressBar <> IntPtr.Zero Then SendMessage(hwndProgressBar, PBM_SETPOS, SendMessage(hwndProgressBar, PBM_GETPOS, 0, 0) + 1, 0) 'progress bar
 
         End If
 
@@ -1747,7 +1747,7 @@ Partial Module ModuleWizard
                 ' if it exists, but its progress step counts either way.
                 RegistrySaveKey(HKEY_LOCAL_MACHINE, "SOFTWARE\SolmeNex\T38Console\IncomingMethods", IO.Path.Combine(strL_backupFolderPath, "IncomingMethods_conf.dat"), 0, False, True)
             End If
-            If hwndProgressBar <> IntPtr.Zero Then SendMessage(hwndProgressBar, 1026, SendMessage(hwndProgressBar, 1032, 0, 0) + 1, 0) 'progress bar
+            If hwndProgressBar <> IntPtr.Zero Then SendMessage(hwndProgressBar, PBM_SETPOS, SendMessage(hwndProgressBar, PBM_GETPOS, 0, 0) + 1, 0) 'progress bar
 
         End If
 
@@ -1756,7 +1756,7 @@ Partial Module ModuleWizard
             If IsRegistryKeyExists(HKEY_LOCAL_MACHINE, "SOFTWARE\SolmeNex\T38Console\OutgoingMethods", False, True) Then
                 RegistrySaveKey(HKEY_LOCAL_MACHINE, "SOFTWARE\SolmeNex\T38Console\OutgoingMethods", IO.Path.Combine(strL_backupFolderPath, "OutgoingMethods_conf.dat"), 0, False, True)
             End If
-            If hwndProgressBar <> IntPtr.Zero Then SendMessage(hwndProgressBar, 1026, SendMessage(hwndProgressBar, 1032, 0, 0) + 1, 0) 'progress bar
+            If hwndProgressBar <> IntPtr.Zero Then SendMessage(hwndProgressBar, PBM_SETPOS, SendMessage(hwndProgressBar, PBM_GETPOS, 0, 0) + 1, 0) 'progress bar
 
         End If
 
@@ -1765,7 +1765,7 @@ Partial Module ModuleWizard
             If IsRegistryKeyExists(HKEY_LOCAL_MACHINE, "SOFTWARE\SolmeNex\T38Console\Mail2Fax", False, True) Then
                 RegistrySaveKey(HKEY_LOCAL_MACHINE, "SOFTWARE\SolmeNex\T38Console\Mail2Fax", IO.Path.Combine(strL_backupFolderPath, "Mail2Fax_conf.dat"), 0, False, True)
             End If
-            If hwndProgressBar <> IntPtr.Zero Then SendMessage(hwndProgressBar, 1026, SendMessage(hwndProgressBar, 1032, 0, 0) + 1, 0) 'progress bar
+            If hwndProgressBar <> IntPtr.Zero Then SendMessage(hwndProgressBar, PBM_SETPOS, SendMessage(hwndProgressBar, PBM_GETPOS, 0, 0) + 1, 0) 'progress bar
 
         End If
 
@@ -1780,7 +1780,7 @@ Partial Module ModuleWizard
 
                 End Try
             End If
-            If hwndProgressBar <> IntPtr.Zero Then SendMessage(hwndProgressBar, 1026, SendMessage(hwndProgressBar, 1032, 0, 0) + 1, 0) 'progress bar
+            If hwndProgressBar <> IntPtr.Zero Then SendMessage(hwndProgressBar, PBM_SETPOS, SendMessage(hwndProgressBar, PBM_GETPOS, 0, 0) + 1, 0) 'progress bar
 
         End If
 
@@ -1789,13 +1789,13 @@ Partial Module ModuleWizard
             ' The fax, faxout and audioout folders must likewise appear by those names directly in
             ' the backup folder, where page 5 and Action_Restore look for them.
             If IO.Directory.Exists(IO.Path.Combine(path_AppData, "fax")) Then ShellCopyFileFolder(IO.Path.Combine(path_AppData, "fax"), strL_backupFolderPath, False, False, True, True, True, True)
-            If hwndProgressBar <> IntPtr.Zero Then SendMessage(hwndProgressBar, 1026, SendMessage(hwndProgressBar, 1032, 0, 0) + 1, 0) 'progress bar
+            If hwndProgressBar <> IntPtr.Zero Then SendMessage(hwndProgressBar, PBM_SETPOS, SendMessage(hwndProgressBar, PBM_GETPOS, 0, 0) + 1, 0) 'progress bar
 
             If IO.Directory.Exists(IO.Path.Combine(path_AppData, "faxout")) Then ShellCopyFileFolder(IO.Path.Combine(path_AppData, "faxout"), strL_backupFolderPath, False, False, True, True, True, True)
-            If hwndProgressBar <> IntPtr.Zero Then SendMessage(hwndProgressBar, 1026, SendMessage(hwndProgressBar, 1032, 0, 0) + 1, 0) 'progress bar
+            If hwndProgressBar <> IntPtr.Zero Then SendMessage(hwndProgressBar, PBM_SETPOS, SendMessage(hwndProgressBar, PBM_GETPOS, 0, 0) + 1, 0) 'progress bar
 
             If IO.Directory.Exists(IO.Path.Combine(path_AppData, "audioout")) Then ShellCopyFileFolder(IO.Path.Combine(path_AppData, "audioout"), strL_backupFolderPath, False, False, True, True, True, True)
-            If hwndProgressBar <> IntPtr.Zero Then SendMessage(hwndProgressBar, 1026, SendMessage(hwndProgressBar, 1032, 0, 0) + 1, 0) 'progress bar
+            If hwndProgressBar <> IntPtr.Zero Then SendMessage(hwndProgressBar, PBM_SETPOS, SendMessage(hwndProgressBar, PBM_GETPOS, 0, 0) + 1, 0) 'progress bar
 
         End If
 
@@ -1803,15 +1803,15 @@ Partial Module ModuleWizard
         ' message numbers and the second argument changed. With hwndDlg zero they are skipped.
         If hwndDlg <> IntPtr.Zero Then
 
-            SendMessage(GetParent(hwndDlg), 1136, 0, 3)
+            SendMessage(GetParent(hwndDlg), PSM_SETWIZBUTTONS, 0, 3)
 
             If sys_WinVista = True Then
-                SendMessage(GetParent(hwndDlg), 1163, 16, 16)
+                SendMessage(GetParent(hwndDlg), PSM_ENABLEWIZBUTTONS, 16, 16)
             Else
                 EnableWindow(GetDlgItem(GetParent(hwndDlg), 2), True)
             End If
 
-            SendMessage(GetParent(hwndDlg), 1137, 1, 0)
+            SendMessage(GetParent(hwndDlg), PSM_PRESSBUTTON, 1, 0)
 
         End If
 
@@ -1939,7 +1939,7 @@ Partial Module ModuleWizard
 
             End If
 
-            If hwndProgressBar <> IntPtr.Zero Then SendMessage(hwndProgressBar, 1026, SendMessage(hwndProgressBar, 1032, 0, 0) + 1, 0) 'progress bar
+            If hwndProgressBar <> IntPtr.Zero Then SendMessage(hwndProgressBar, PBM_SETPOS, SendMessage(hwndProgressBar, PBM_GETPOS, 0, 0) + 1, 0) 'progress bar
 
         End If
 
@@ -1994,7 +1994,7 @@ Partial Module ModuleWizard
                 WritePrivateProfileString("Options", "capi-g711fax-inboxpath", strL_path_FaxInbox_g711, IO.Path.Combine(path_AppData, "settings.ini"))
 
             End If
-            If hwndProgressBar <> IntPtr.Zero Then SendMessage(hwndProgressBar, 1026, SendMessage(hwndProgressBar, 1032, 0, 0) + 1, 0) 'progress bar
+            If hwndProgressBar <> IntPtr.Zero Then SendMessage(hwndProgressBar, PBM_SETPOS, SendMessage(hwndProgressBar, PBM_GETPOS, 0, 0) + 1, 0) 'progress bar
 
 
             If IO.File.Exists(IO.Path.Combine(params.m_restore.m_folder, "EmailTemplates.ini")) Then
@@ -2011,7 +2011,7 @@ Partial Module ModuleWizard
                 End If
             End If
 
-            If hwndProgressBar <> IntPtr.Zero Then SendMessage(hwndProgressBar, 1026, SendMessage(hwndProgressBar, 1032, 0, 0) + 1, 0) 'progress bar
+            If hwndProgressBar <> IntPtr.Zero Then SendMessage(hwndProgressBar, PBM_SETPOS, SendMessage(hwndProgressBar, PBM_GETPOS, 0, 0) + 1, 0) 'progress bar
 
             If IO.Directory.Exists(IO.Path.Combine(params.m_restore.m_folder, "Language")) Then
                 ' Language files in the 8.3.1 format are not restored at all; only newer ones are
@@ -2027,7 +2027,7 @@ Partial Module ModuleWizard
                     ShellCopyFileFolder(IO.Path.Combine(params.m_restore.m_folder, "Language"), path_AppData, False, False, True, True, True, True)
                 End If
             End If
-            If hwndProgressBar <> IntPtr.Zero Then SendMessage(hwndProgressBar, 1026, SendMessage(hwndProgressBar, 1032, 0, 0) + 1, 0) 'progress bar
+            If hwndProgressBar <> IntPtr.Zero Then SendMessage(hwndProgressBar, PBM_SETPOS, SendMessage(hwndProgressBar, PBM_GETPOS, 0, 0) + 1, 0) 'progress bar
 
         End If
 
@@ -2040,7 +2040,7 @@ Partial Module ModuleWizard
                 RegistryRestoreKey(HKEY_LOCAL_MACHINE, "SOFTWARE\SolmeNex\T38Console\IncomingMethods", IO.Path.Combine(params.m_restore.m_folder, "IncomingMethods_conf.dat"), False, True)
                 ConvertIncomingMethods_8_3_1_To_9_1_1()
             End If
-            If hwndProgressBar <> IntPtr.Zero Then SendMessage(hwndProgressBar, 1026, SendMessage(hwndProgressBar, 1032, 0, 0) + 1, 0) 'progress bar
+            If hwndProgressBar <> IntPtr.Zero Then SendMessage(hwndProgressBar, PBM_SETPOS, SendMessage(hwndProgressBar, PBM_GETPOS, 0, 0) + 1, 0) 'progress bar
 
         End If
 
@@ -2050,7 +2050,7 @@ Partial Module ModuleWizard
                 RegistryRestoreKey(HKEY_LOCAL_MACHINE, "SOFTWARE\SolmeNex\T38Console\OutgoingMethods", IO.Path.Combine(params.m_restore.m_folder, "OutgoingMethods_conf.dat"), False, True)
                 ConvertOutgoingMethods_8_3_1_To_9_1_1()
             End If
-            If hwndProgressBar <> IntPtr.Zero Then SendMessage(hwndProgressBar, 1026, SendMessage(hwndProgressBar, 1032, 0, 0) + 1, 0) 'progress bar
+            If hwndProgressBar <> IntPtr.Zero Then SendMessage(hwndProgressBar, PBM_SETPOS, SendMessage(hwndProgressBar, PBM_GETPOS, 0, 0) + 1, 0) 'progress bar
 
         End If
 
@@ -2060,7 +2060,7 @@ Partial Module ModuleWizard
                 RegistryRestoreKey(HKEY_LOCAL_MACHINE, "SOFTWARE\SolmeNex\T38Console\Mail2Fax", IO.Path.Combine(params.m_restore.m_folder, "Mail2Fax_conf.dat"), False, True)
                 ConvertMail2FaxRules_8_3_1_To_9_1_1()
             End If
-            If hwndProgressBar <> IntPtr.Zero Then SendMessage(hwndProgressBar, 1026, SendMessage(hwndProgressBar, 1032, 0, 0) + 1, 0) 'progress bar
+            If hwndProgressBar <> IntPtr.Zero Then SendMessage(hwndProgressBar, PBM_SETPOS, SendMessage(hwndProgressBar, PBM_GETPOS, 0, 0) + 1, 0) 'progress bar
 
         End If
 
@@ -2104,7 +2104,7 @@ Partial Module ModuleWizard
                 DataBaseDisConnect()
 
             End If
-            If hwndProgressBar <> IntPtr.Zero Then SendMessage(hwndProgressBar, 1026, SendMessage(hwndProgressBar, 1032, 0, 0) + 1, 0) 'progress bar
+            If hwndProgressBar <> IntPtr.Zero Then SendMessage(hwndProgressBar, PBM_SETPOS, SendMessage(hwndProgressBar, PBM_GETPOS, 0, 0) + 1, 0) 'progress bar
 
         End If
 
@@ -2123,7 +2123,7 @@ Partial Module ModuleWizard
                 ShellCopyFileFolder(IO.Path.Combine(params.m_restore.m_folder, "faxout"), path_AppData, False, False, True, True, True, True)
 
             End If
-            If hwndProgressBar <> IntPtr.Zero Then SendMessage(hwndProgressBar, 1026, SendMessage(hwndProgressBar, 1032, 0, 0) + 1, 0) 'progress bar
+            If hwndProgressBar <> IntPtr.Zero Then SendMessage(hwndProgressBar, PBM_SETPOS, SendMessage(hwndProgressBar, PBM_GETPOS, 0, 0) + 1, 0) 'progress bar
 
             If Not IO.Directory.Exists(path_AppData) Then
                 Try
@@ -2134,7 +2134,7 @@ Partial Module ModuleWizard
             End If
 
             ShellCopyFileFolder(IO.Path.Combine(params.m_restore.m_folder, "audioout"), path_AppData, False, False, True, True, True, True)
-            If hwndProgressBar <> IntPtr.Zero Then SendMessage(hwndProgressBar, 1026, SendMessage(hwndProgressBar, 1032, 0, 0) + 1, 0) 'progress bar
+            If hwndProgressBar <> IntPtr.Zero Then SendMessage(hwndProgressBar, PBM_SETPOS, SendMessage(hwndProgressBar, PBM_GETPOS, 0, 0) + 1, 0) 'progress bar
 
         End If
 
@@ -2153,27 +2153,27 @@ Partial Module ModuleWizard
                 ShellCopyFileFolder(IO.Path.Combine(params.m_restore.m_folder, "fax"), path_AppData, False, False, True, True, True, True)
 
             End If
-            If hwndProgressBar <> IntPtr.Zero Then SendMessage(hwndProgressBar, 1026, SendMessage(hwndProgressBar, 1032, 0, 0) + 1, 0) 'progress bar
+            If hwndProgressBar <> IntPtr.Zero Then SendMessage(hwndProgressBar, PBM_SETPOS, SendMessage(hwndProgressBar, PBM_GETPOS, 0, 0) + 1, 0) 'progress bar
 
         End If
 
         ' Access rights are reset after every restore, even when only the license was chosen.
         Call Action_SetAccess()
 
-        If hwndProgressBar <> IntPtr.Zero Then SendMessage(hwndProgressBar, 1026, SendMessage(hwndProgressBar, 1032, 0, 0) + 1, 0) 'progress bar
+        If hwndProgressBar <> IntPtr.Zero Then SendMessage(hwndProgressBar, PBM_SETPOS, SendMessage(hwndProgressBar, PBM_GETPOS, 0, 0) + 1, 0) 'progress bar
 
         ' Same reversal as at the end of Action_Backup: the sheet goes back to the state it had
         ' before page 6 started the restore.
         If hwndDlg <> IntPtr.Zero Then
-            SendMessage(GetParent(hwndDlg), 1136, 0, 3)
+            SendMessage(GetParent(hwndDlg), PSM_SETWIZBUTTONS, 0, 3)
 
             If sys_WinVista = True Then
-                SendMessage(GetParent(hwndDlg), 1163, 16, 16)
+                SendMessage(GetParent(hwndDlg), PSM_ENABLEWIZBUTTONS, 16, 16)
             Else
                 EnableWindow(GetDlgItem(GetParent(hwndDlg), 2), True)
             End If
 
-            SendMessage(GetParent(hwndDlg), 1137, 1, 0)
+            SendMessage(GetParent(hwndDlg), PSM_PRESSBUTTON, 1, 0)
         End If
 
     End Sub

@@ -51,7 +51,7 @@ Namespace FVAPI_APP
                 End Select
                 ctl.Text = Text
                 ctl.Bounds = Bounds
-                ctl.Visible = (Style And &H10000000) <> 0
+                ctl.Visible = (Style And WS_VISIBLE) <> 0
                 Return ctl
             End Function
         End Class

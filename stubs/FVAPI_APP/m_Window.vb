@@ -21,14 +21,14 @@ Namespace FVAPI_APP
         Public Const DWL_MSGRESULT As Integer = 0
         Public Const GWL_STYLE As Integer = -16
         Public Const WS_SYSMENU As Integer = &H80000
+        Public Const CB_SELECTSTRING As Integer = &H14D
+        Public Const PBM_SETPOS As Integer = &H402
+        Public Const PBM_GETPOS As Integer = &H408
+        Public Const PSM_SETWIZBUTTONS As Integer = &H470
+        Public Const PSM_PRESSBUTTON As Integer = &H471
+        Public Const PSM_ENABLEWIZBUTTONS As Integer = &H48B
 
-        Private Const CB_SELECTSTRING As Integer = &H14D
-        Private Const PBM_SETPOS As Integer = &H402
-        Private Const PBM_GETPOS As Integer = &H408
-        Private Const PSM_SETWIZBUTTONS As Integer = &H470
-        Private Const PSM_PRESSBUTTON As Integer = &H471
-        Private Const PSM_ENABLEWIZBUTTONS As Integer = &H48B
-        Private Const WS_VISIBLE As Integer = &H10000000
+        Friend Const WS_VISIBLE As Integer = &H10000000
 
         <StructLayout(LayoutKind.Sequential)>
         Public Structure NMHDR

@@ -8,6 +8,7 @@ Friend Class WizardDriver
     Public Const ID_BACK As Integer = &H3023
     Public Const ID_NEXT As Integer = &H3024
     Public Const ID_FINISH As Integer = &H3025
+    Public Const ID_CANCEL As Integer = 2
 
     Private ReadOnly steps As New Queue(Of Func(Of Boolean))
     Private ReadOnly messages As New List(Of String)

@@ -67,7 +67,7 @@ Public Class WizardTests
                    End Sub)
         driver.Click(WizardDriver.ID_NEXT, True)
         driver.WaitFor(JalriBex.ModuleWizard.Page_BackupOrRestore_Option_Backup)
-        driver.Click(2, True)
+        driver.Click(WizardDriver.ID_CANCEL, True)
         driver.Start(AddressOf JalriBex.ModuleWizard.Main)
         Assert.Equal(install, JalriBex.ModuleAppSettings.path_App)
         Assert.Equal(9, JalriBex.ModuleAppSettings.app_VersionMajor)
@@ -82,7 +82,7 @@ Public Class WizardTests
                        JalriBex.ModuleWizard.Main()
                        Assert.Equal(1, Application.OpenForms.Cast(Of Form).Count(Function(form) form.GetType().Name = "WizardSheet"))
                    End Sub)
-        driver.Click(2, True)
+        driver.Click(WizardDriver.ID_CANCEL, True)
         driver.Start(AddressOf JalriBex.ModuleWizard.Main)
         Assert.Equal(IntPtr.Zero, JalriBex.ModuleFindWindow.FindMyWindow(0))
     End Sub
@@ -102,7 +102,7 @@ Public Class WizardTests
         Application.DoEvents()
         driver.WaitFor(JalriBex.ModuleWizard.Page_Welcome_Text_Main)
         driver.Act(Sub() Assert.True(console.IsDisposed, "the console window is still open"))
-        driver.Click(2, True)
+        driver.Click(WizardDriver.ID_CANCEL, True)
         driver.Start(AddressOf JalriBex.ModuleWizard.Main)
     End Sub
 
@@ -193,7 +193,7 @@ Public Class WizardTests
         driver.Click(WizardDriver.ID_NEXT, True)
         driver.WaitFor(JalriBex.ModuleWizard.Page_BackupCompleted_Contents)
         driver.Act(Sub() Assert.Equal("Database", Text(JalriBex.ModuleWizard.Page_BackupCompleted_Contents)))
-        driver.Click(2, True)
+        driver.Click(WizardDriver.ID_CANCEL, True)
         driver.Start(AddressOf JalriBex.ModuleWizard.Main)
 
         Assert.Equal({"solmenex.mdb"}, Directory.GetFileSystemEntries(Path.Combine(backups, "db")).Select(Function(entry) Path.GetFileName(entry)).ToArray())
