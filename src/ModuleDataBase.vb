@@ -19,7 +19,6 @@ Module ModuleDataBase
 	Private Const adDate As Integer = 7
 	Private Const adVarWChar As Integer = 202
 	Private Const adLongVarWChar As Integer = 203
-	Private Const adBoolean As Integer = 11
 
 	Public Sub DataBaseConnect()
 		Try
@@ -140,17 +139,17 @@ Module ModuleDataBase
 			fnFieldAdd("outbox", "receipt_bcc", adLongVarWChar)
 			fnFieldAdd("outbox", "receipt_format", adVarWChar, 3)
 			fnFieldAdd("outbox", "wav_sec", adVarWChar, 10)
-			fnFieldAdd("outbox", "wav_freq", adVarWChar, adBoolean)
+			fnFieldAdd("outbox", "wav_freq", adVarWChar, 11)
 
 			fnFieldAdd("mailout", "wav_sec", adVarWChar, 10)
-			fnFieldAdd("mailout", "wav_freq", adVarWChar, adBoolean)
+			fnFieldAdd("mailout", "wav_freq", adVarWChar, 11)
 
 		ElseIf bd_version = "7.4.1" Then
 			fnFieldAdd("outbox", "wav_sec", adVarWChar, 10)
-			fnFieldAdd("outbox", "wav_freq", adVarWChar, adBoolean)
+			fnFieldAdd("outbox", "wav_freq", adVarWChar, 11)
 
 			fnFieldAdd("mailout", "wav_sec", adVarWChar, 10)
-			fnFieldAdd("mailout", "wav_freq", adVarWChar, adBoolean)
+			fnFieldAdd("mailout", "wav_freq", adVarWChar, 11)
 		End If
 	End Sub
 

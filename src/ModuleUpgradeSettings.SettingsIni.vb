@@ -15,7 +15,6 @@ Partial Module ModuleUpgradeSettings
 
         'delete if exists
         Try
-            'delete previous backup
             System.IO.File.Delete(path_IniFile)
         Catch
         End Try
@@ -25,12 +24,6 @@ Partial Module ModuleUpgradeSettings
         Dim gk_mode As H323GKmode
 
         Dim i As Integer
-
-        Dim arr As String()
-
-        Dim reg_secs As Integer
-
-        Dim ios As Integer
 
 
         'General -----------------------------------------------------------------------------------
@@ -52,9 +45,6 @@ Partial Module ModuleUpgradeSettings
 
         '-----------------------------------------------------------------------------
         Dim tmp As String
-        Dim no_sip As Boolean
-        Dim no_h323 As Boolean
-        Dim no_capi As Boolean
 
         ' For flag keys only the presence of the key in the old file counts. Any value there, even
         ' "0", is written as "1", and a missing key stays missing.
@@ -251,7 +241,6 @@ Partial Module ModuleUpgradeSettings
         End If
 
         '------------------------------------------------------------------
-        Dim no_sip_proxy As Boolean
         Dim sip_proxy As String
         Dim proxy_transport As String
         Dim proxy_username_password As String
@@ -370,8 +359,6 @@ Partial Module ModuleUpgradeSettings
         m_INIfiles.WritePrivateProfileString("Options", "sip-useragent", sip_useragent, path_IniFile)
 
         '-----------------------------------------------------------------------------
-        Dim t38ecm_out As Boolean
-        Dim t38ecm_in As Boolean
         Dim t38max_out As Integer
         Dim t38max_in As Integer
         Dim t38Redundancy As String
@@ -538,8 +525,6 @@ Partial Module ModuleUpgradeSettings
         m_INIfiles.WritePrivateProfileString("Options", "h323-listen", txt, path_IniFile)
 
         '------------------------------------------------------------------
-        Dim fastStart As Boolean
-        Dim h245noTunnel As Boolean
 
         If m_INIfiles.IniKeyExists("Options", "fastenable", path_IniFile_old) = True Then
             m_INIfiles.WritePrivateProfileString("Options", "fastenable", "1", path_IniFile)
@@ -558,8 +543,6 @@ Partial Module ModuleUpgradeSettings
         End If
 
         '------------------------------------------------------------------
-        Dim nogk As Boolean
-        Dim requeregk As Boolean
         Dim gkaddr As String
 
         ' no-gatekeeper wins over require-gatekeeper, and only one of the two is written. With
@@ -698,9 +681,6 @@ Partial Module ModuleUpgradeSettings
 
         If Len(faxheader) > 0 Then m_INIfiles.WritePrivateProfileString("Options", "capi-fax-faxheader", faxheader, path_IniFile)
 
-        Dim no_g3ext_out As Boolean
-        Dim no_ecm_out As Boolean
-        Dim hiresolution_out As Boolean
         Dim bitrate_out As Integer
 
         '---
@@ -728,9 +708,6 @@ Partial Module ModuleUpgradeSettings
         End If
 
         '---
-        Dim no_g3ext_in As Boolean
-        Dim no_ecm_in As Boolean
-        Dim hiresolution_in As Boolean
         Dim bitrate_in As Integer
 
         If m_INIfiles.IniKeyExists("Options", "capi-fax-no-g3ext-in", path_IniFile_old) = True Then
@@ -1609,31 +1586,23 @@ Partial Module ModuleUpgradeSettings
         Dim SMTPFromAddress As String
         Dim SMTPFromName As String
         Dim SMTPPort As Integer
-        Dim SMTPUseSSL As Boolean
         Dim SMTPUseAuth As Boolean
         Dim SMTPUserLogin As String
         Dim SMTPUserPassword As String
         Dim SMTPSign As Boolean
-        Dim SMTPClearSigning As Boolean
-        Dim SMTPLogCDO As Boolean
         Dim POP3UseIMAP As Boolean
         Dim POP3Port As Integer
         Dim POP3UseSSL As Boolean
         Dim POP3Timeout As Integer
-        Dim POP3LogEnabled As Boolean
         Dim EmailReceipts_Enabled As Boolean
         Dim EmailReceipts_EmailTo As String
         Dim EmailReceipts_CC As String
         Dim EmailReceipts_BCC As String
-        Dim EmailReceipts_AttachFax As Boolean
         Dim EmailReceipts_FaxFormat As String
-        Dim EmailReceipts_AttachAudio As Boolean
-        Dim EmailReceipts_Filenames_Fax_UseDefault As Boolean
         Dim EmailReceipts_Filenames_Fax_Template As String
         Dim EmailReceipts_Filenames_Fax_Locale As String
         Dim EmailReceipts_Filenames_Fax_UseDatePart As Boolean
         Dim EmailReceipts_Filenames_Fax_UseTimePart As Boolean
-        Dim EmailReceipts_Filenames_Audio_UseDefault As Boolean
         Dim EmailReceipts_Filenames_Audio_Template As String
         Dim EmailReceipts_Filenames_Audio_Locale As String
         Dim EmailReceipts_Filenames_Audio_UseDatePart As Boolean

@@ -1633,9 +1633,6 @@ Partial Module ModuleWizard
 
     End Function
 
-    Sub AddLog(ByVal str As String)
-    End Sub
-
     Private Sub TimerBackup_Tick(ByVal sender As Object, ByVal e As System.EventArgs) Handles TimerBackup.Tick
 
         ' Disabling first makes this a one-shot timer.
@@ -1895,7 +1892,6 @@ Partial Module ModuleWizard
         Dim version As Integer
         Dim LicenseKey As String
         Dim LicenseKey_Solution As String
-        Dim delKeys As Boolean
         Dim strL_path_FaxOut As String
         Dim strL_path_FaxInbox_sip As String
         Dim strL_path_FaxInbox_h323 As String
@@ -1946,10 +1942,6 @@ Partial Module ModuleWizard
         If params.m_restore.m_restore_Settings = True Then
 
             If IO.File.Exists(IO.Path.Combine(params.m_restore.m_folder, "settings.ini")) Then
-
-                If IO.File.Exists(IO.Path.Combine(path_AppData, "settings.ini")) Then
-                    delKeys = True
-                End If
 
                 ' The current fax folder paths are read from the installed settings.ini before it
                 ' is overwritten. They are written back afterwards, so the restored settings keep
