@@ -24,7 +24,7 @@ Module ModuleFindWindow
     ''' <summary>
     ''' EnumProc reports its match here, since the callback returns only whether to continue.
     ''' </summary>
-    Dim hwndEnumTarget As Long = 0
+    Dim hwndEnumTarget As IntPtr = IntPtr.Zero
 
     ''' <summary>
     ''' Returns the top-level window owning the child for window_id, or 0 when none exists.
@@ -32,7 +32,7 @@ Module ModuleFindWindow
     Public Function FindMyWindow(ByVal window_id As Integer) As IntPtr
 
         ' Reset so a handle from an earlier search is not returned when this one finds nothing.
-        hwndEnumTarget = 0
+        hwndEnumTarget = IntPtr.Zero
 
         ' We use EnumWindows to look at
         ' all top-level windows.
@@ -53,11 +53,7 @@ Module ModuleFindWindow
 
     Private Function EnumProc(ByVal app_hwnd As IntPtr, ByVal lParam As Integer) As Boolean
 
-        Dim result As IntPtr
-        Dim result1 As IntPtr
-        Dim result2 As IntPtr
-        Dim result3 As IntPtr
-        Dim result4 As IntPtr
+        Dim hwndChild As IntPtr
 
         Dim title As String = StrDup(256, vbNullChar)
 
@@ -69,9 +65,9 @@ Module ModuleFindWindow
         ' send-audio wizard; other values match nothing.
         If lParam = 0 Then
             ' Check for the main window.
-            result = m_Window.FindWindowEx(app_hwnd, 0, vbNullString, WINDOWTITLE_BACKUP_RESTORE_WIZARD_CHILD)
+            hwndChild = m_Window.FindWindowEx(app_hwnd, 0, vbNullString, WINDOWTITLE_BACKUP_RESTORE_WIZARD_CHILD)
             ' FindWindowEx searches only direct children of app_hwnd, by title, with any class.
-            If result <> 0 Then
+            If hwndChild <> 0 Then
                 ' We found the window.
                 ' Save the result and stop enumerating.
                 hwndEnumTarget = app_hwnd
@@ -79,26 +75,26 @@ Module ModuleFindWindow
                 Return False
             End If
         ElseIf lParam = 1 Then
-            result1 = m_Window.FindWindowEx(app_hwnd, 0, vbNullString, WINDOWTITLE_SETUP_CHILD)
-            If result1 <> 0 Then
+            hwndChild = m_Window.FindWindowEx(app_hwnd, 0, vbNullString, WINDOWTITLE_SETUP_CHILD)
+            If hwndChild <> 0 Then
                 hwndEnumTarget = app_hwnd
                 Return False
             End If
         ElseIf lParam = 2 Then
-            result2 = m_Window.FindWindowEx(app_hwnd, 0, vbNullString, WINDOWTITLE_CONSOLE_CHILD)
-            If result2 <> 0 Then
+            hwndChild = m_Window.FindWindowEx(app_hwnd, 0, vbNullString, WINDOWTITLE_CONSOLE_CHILD)
+            If hwndChild <> 0 Then
                 hwndEnumTarget = app_hwnd
                 Return False
             End If
         ElseIf lParam = 3 Then
-            result3 = m_Window.FindWindowEx(app_hwnd, 0, vbNullString, WINDOWTITLE_SEND_FAX_WIZARD_CHILD)
-            If result3 <> 0 Then
+            hwndChild = m_Window.FindWindowEx(app_hwnd, 0, vbNullString, WINDOWTITLE_SEND_FAX_WIZARD_CHILD)
+            If hwndChild <> 0 Then
                 hwndEnumTarget = app_hwnd
                 Return False
             End If
         ElseIf lParam = 4 Then
-            result4 = m_Window.FindWindowEx(app_hwnd, 0, vbNullString, WINDOWTITLE_SEND_AUDIO_WIZARD_CHILD)
-            If result4 <> 0 Then
+            hwndChild = m_Window.FindWindowEx(app_hwnd, 0, vbNullString, WINDOWTITLE_SEND_AUDIO_WIZARD_CHILD)
+            If hwndChild <> 0 Then
                 hwndEnumTarget = app_hwnd
                 Return False
             End If

@@ -197,11 +197,11 @@ Partial Module ModuleUpgradeSettings
         ' MaxID is read as text and converted with Val. A missing value gives "0", so the loop is
         ' skipped. Val reads leading digits only, so "3" renames under Email\1 through Email\3,
         ' and "3x" also gives 3.
-        Dim imID As Integer = Val(GetRegValue(HKEY_LOCAL_MACHINE, "SOFTWARE\SolmeNex\T38Console\IncomingMethods\Email", "MaxID", "0", False, True))
-        If imID > 0 Then
+        Dim max_id As Integer = Val(GetRegValue(HKEY_LOCAL_MACHINE, "SOFTWARE\SolmeNex\T38Console\IncomingMethods\Email", "MaxID", "0", False, True))
+        If max_id > 0 Then
             ' Method IDs are taken to run from 1 to MaxID with no gaps. Every number in that range
             ' is visited whether or not its key exists.
-            For i = 1 To imID
+            For i = 1 To max_id
                 Dim regkey As String = "SOFTWARE\SolmeNex\T38Console\IncomingMethods\Email\" & i.ToString
                 Dim regkey_templates As String = regkey & "\Templates"
                 ' UseDefault is a DWORD value, so it goes through the DWORD rename. The subject,

@@ -203,7 +203,7 @@ Partial Module ModuleUpgradeSettings
 
     Public Function GetRedundancyValue(str As String, Index As Integer) As Integer
         Dim num As Integer = 0
-        Dim strP0 As String
+        Dim str_value As String
         '************************************************************
         'read the value of "2:", "9:" or "32767:" limited to 0..5
         '************************************************************
@@ -213,23 +213,23 @@ Partial Module ModuleUpgradeSettings
                     ' InStr is 1-based and the key is two characters long, so Len - pos - 1 leaves
                     ' the text after "2:". For "2:3,9:1" that is "3,9:1", which is cut at the
                     ' comma to "3".
-                    strP0 = Trim(Right(str, Len(str) - InStr(str, "2:") - 1))
-                    If InStr(strP0, ",") > 0 Then strP0 = Trim(Left(strP0, InStr(strP0, ",") - 1))
-                    num = Val(strP0)
+                    str_value = Trim(Right(str, Len(str) - InStr(str, "2:") - 1))
+                    If InStr(str_value, ",") > 0 Then str_value = Trim(Left(str_value, InStr(str_value, ",") - 1))
+                    num = Val(str_value)
                 End If
             Case 2
                 If InStr(str, "9:") > 0 Then
-                    strP0 = Trim(Right(str, Len(str) - InStr(str, "9:") - 1))
-                    If InStr(strP0, ",") > 0 Then strP0 = Trim(Left(strP0, InStr(strP0, ",") - 1))
-                    num = Val(strP0)
+                    str_value = Trim(Right(str, Len(str) - InStr(str, "9:") - 1))
+                    If InStr(str_value, ",") > 0 Then str_value = Trim(Left(str_value, InStr(str_value, ",") - 1))
+                    num = Val(str_value)
                 End If
             Case 3
                 If InStr(str, "32767:") > 0 Then
                     ' The key "32767:" is six characters long, hence - 5 here against - 1 for the
                     ' two-character keys.
-                    strP0 = Trim(Right(str, Len(str) - InStr(str, "32767:") - 5))
-                    If InStr(strP0, ",") > 0 Then strP0 = Trim(Left(strP0, InStr(strP0, ",") - 1))
-                    num = Val(strP0)
+                    str_value = Trim(Right(str, Len(str) - InStr(str, "32767:") - 5))
+                    If InStr(str_value, ",") > 0 Then str_value = Trim(Left(str_value, InStr(str_value, ",") - 1))
+                    num = Val(str_value)
                 End If
         End Select
 
@@ -316,7 +316,7 @@ Partial Module ModuleUpgradeSettings
         Dim str_tmp As String
         Dim current_numbers As String = h323_numbers
         Dim new_numbers As String = ""
-        Dim h323_unublock As String
+        Dim own_number As String
 
         '******************************************************************
         'keep only numeric elements without doublicates
@@ -345,25 +345,25 @@ NextNumber:
         '******************************************************************
         'verify that the numbers [h323_username, voip_username] is presents
         If Len(h323_username) > 0 Then
-            h323_unublock = h323_username
+            own_number = h323_username
         Else
-            h323_unublock = voip_username
+            own_number = voip_username
         End If
 
         ' The own number is h323_username, or voip_username when that is empty. It is appended
         ' only when it is numeric and not already present, so "100" with user "200" gives
         ' "100,200".
-        If m_MyFunctions.IsItNumber(h323_unublock) = True Then
+        If m_MyFunctions.IsItNumber(own_number) = True Then
             'test previously selected elements for doublicates of current
             If Len(new_numbers) > 0 Then
                 chCnt = m_MyFunctions.ChNum(new_numbers, ",")
                 For y = 0 To chCnt
-                    If h323_unublock = Split(new_numbers, ",", , CompareMethod.Binary)(y) Then
+                    If own_number = Split(new_numbers, ",", , CompareMethod.Binary)(y) Then
                         GoTo Continue1
                     End If
                 Next
             End If
-            new_numbers = IIf(Len(new_numbers) > 0, new_numbers & "," & h323_unublock, h323_unublock)
+            new_numbers = IIf(Len(new_numbers) > 0, new_numbers & "," & own_number, own_number)
         End If
 continue1:
         '******************************************************************
@@ -479,17 +479,15 @@ continue2:
     ' Return True if email is valid
     '********************************************************************
     Public Function IsValidEmailAddress(str_email As String) As Boolean
-        Dim ret As Boolean = False
-        Dim cmp As String = str_email
 
         ' There must be exactly one '@', and empty text fails here. After that only the listed
         ' characters are rejected; nothing checks the text before or after the '@'.
-        If m_MyFunctions.ChNum(cmp, "@") <> 1 Then Return ret
-        If InStr(cmp, " ", CompareMethod.Binary) > 0 Then Return ret
-        If InStr(cmp, ";", CompareMethod.Binary) > 0 Then Return ret
-        If InStr(cmp, ",", CompareMethod.Binary) > 0 Then Return ret
-        If InStr(cmp, "<", CompareMethod.Binary) > 0 Or InStr(cmp, ">", CompareMethod.Binary) > 0 Then Return ret
-        If InStr(cmp, Chr(34), CompareMethod.Binary) > 0 Then Return ret
+        If m_MyFunctions.ChNum(str_email, "@") <> 1 Then Return False
+        If InStr(str_email, " ", CompareMethod.Binary) > 0 Then Return False
+        If InStr(str_email, ";", CompareMethod.Binary) > 0 Then Return False
+        If InStr(str_email, ",", CompareMethod.Binary) > 0 Then Return False
+        If InStr(str_email, "<", CompareMethod.Binary) > 0 Or InStr(str_email, ">", CompareMethod.Binary) > 0 Then Return False
+        If InStr(str_email, Chr(34), CompareMethod.Binary) > 0 Then Return False
 
         Return True
     End Function

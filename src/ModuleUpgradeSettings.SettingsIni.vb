@@ -36,7 +36,7 @@ Partial Module ModuleUpgradeSettings
 
         '-----------------------------------------------------------------------------
         Dim user_name As String
-        Dim phone As String
+        Dim sip_register As String
         Dim sip_username As String
 
         user_name = m_INIfiles.ReadIni("Options", "username", "SolmeNex", path_IniFile_old)
@@ -249,7 +249,6 @@ Partial Module ModuleUpgradeSettings
         Dim proxy_password As String
         Dim proxy_host As String
         Dim proxy_port As String
-        Dim temp_port As Double
 
         If m_INIfiles.IniKeyExists("Options", "sip-use-proxy", path_IniFile_old) = True Then
             m_INIfiles.WritePrivateProfileString("Options", "sip-use-proxy", "1", path_IniFile)
@@ -299,8 +298,7 @@ Partial Module ModuleUpgradeSettings
                     ' Val reads the leading digits of the port part. The transport suffix was
                     ' already removed above, so "pbx:5080" gives 5080. A port of 0 or a
                     ' non-numeric one is dropped so that no explicit port is written.
-                    temp_port = Val(Split(proxy_host_port, ":")(1))
-                    proxy_port = Microsoft.VisualBasic.Left(temp_port.ToString, 5)
+                    proxy_port = Microsoft.VisualBasic.Left(Val(Split(proxy_host_port, ":")(1)).ToString, 5)
                     If proxy_port = "0" Then proxy_port = ""
                 Else
                     proxy_host = Trim(proxy_host_port)
@@ -458,10 +456,10 @@ Partial Module ModuleUpgradeSettings
 
         i = 1
         Do
-            phone = Trim(m_INIfiles.ReadIni("Options", "sip-register" + i.ToString, "", path_IniFile_old))
+            sip_register = Trim(m_INIfiles.ReadIni("Options", "sip-register" + i.ToString, "", path_IniFile_old))
             ' An empty but present key is skipped and the scan goes on. The loop stops at the
             ' first index whose key is missing altogether.
-            If Len(phone) = 0 Then
+            If Len(sip_register) = 0 Then
                 If m_INIfiles.IniKeyExists("Options", "sip-register" + i.ToString, path_IniFile_old) = False Then
                     Exit Do
                 End If
@@ -469,10 +467,10 @@ Partial Module ModuleUpgradeSettings
                 ' An entry is kept only if it has an "@" with at least one character before the
                 ' first comma after it, and ChNum gives 5, 6 or 7 for ",". Other entries are
                 ' dropped.
-                If InStr(phone, "@", CompareMethod.Binary) > 0 And InStr(phone, ",", CompareMethod.Binary) > InStr(phone, "@", CompareMethod.Binary) + 1 Then
-                    If m_MyFunctions.ChNum(phone, ",") = 5 Or m_MyFunctions.ChNum(phone, ",") = 6 Or m_MyFunctions.ChNum(phone, ",") = 7 Then
+                If InStr(sip_register, "@", CompareMethod.Binary) > 0 And InStr(sip_register, ",", CompareMethod.Binary) > InStr(sip_register, "@", CompareMethod.Binary) + 1 Then
+                    If m_MyFunctions.ChNum(sip_register, ",") = 5 Or m_MyFunctions.ChNum(sip_register, ",") = 6 Or m_MyFunctions.ChNum(sip_register, ",") = 7 Then
                         ReDim Preserve arr_sip_register(UBound(arr_sip_register) + 1)
-                        arr_sip_register(UBound(arr_sip_register)) = phone
+                        arr_sip_register(UBound(arr_sip_register)) = sip_register
 
                     End If
                 End If

@@ -840,8 +840,8 @@ Partial Module ModuleWizard
     Private Function IntPage4DlgProc(ByVal hwndDlg As IntPtr, ByVal uMsg As Integer, ByVal wParam As IntPtr, ByVal lParam As IntPtr) As Boolean
 
         Dim txt As String
-        Dim i As Integer
-        Dim location As String
+        Dim max_path_len As Integer
+        Dim short_path As String
 
         Select Case uMsg
 
@@ -903,15 +903,15 @@ Partial Module ModuleWizard
 
                         SendMessage(GetParent(hwndDlg), PSM_SETWIZBUTTONS, 0, 4)
 
-                        ' Paths longer than i characters are shown as their first three
-                        ' characters, "... " and their last i - 4 characters. With the pre-Vista
-                        ' limit of 35, a 50-character path becomes 3 + 4 + 31 = 38 characters,
-                        ' three more than the limit.
-                        i = CInt(IIf(sys_WinVista = True, 55, 35)) 'length of path string in characters
+                        ' Paths longer than max_path_len characters are shown as their first
+                        ' three characters, "... " and their last max_path_len - 4 characters.
+                        ' With the pre-Vista limit of 35, a 50-character path becomes 3 + 4 + 31
+                        ' = 38 characters, three more than the limit.
+                        max_path_len = If(sys_WinVista = True, 55, 35)
 
-                        If Len(params.m_backup.m_location) > i Then
-                            location = Left(params.m_backup.m_location, 3) & "... " & Right(params.m_backup.m_location, i - 4)
-                            SendMessage_String(GetDlgItem(hwndDlg, Page_BackupCompleted_Path_Location), WM_SETTEXT, 0, location)
+                        If Len(params.m_backup.m_location) > max_path_len Then
+                            short_path = Left(params.m_backup.m_location, 3) & "... " & Right(params.m_backup.m_location, max_path_len - 4)
+                            SendMessage_String(GetDlgItem(hwndDlg, Page_BackupCompleted_Path_Location), WM_SETTEXT, 0, short_path)
                         Else
                             SendMessage_String(GetDlgItem(hwndDlg, Page_BackupCompleted_Path_Location), WM_SETTEXT, 0, params.m_backup.m_location)
                         End If
@@ -1368,8 +1368,8 @@ Partial Module ModuleWizard
     Private Function IntPage7DlgProc(ByVal hwndDlg As IntPtr, ByVal uMsg As Integer, ByVal wParam As IntPtr, ByVal lParam As IntPtr) As Boolean
 
         Dim txt As String
-        Dim i As Integer
-        Dim location As String
+        Dim max_path_len As Integer
+        Dim short_path As String
 
         Select Case uMsg
 
@@ -1425,11 +1425,11 @@ Partial Module ModuleWizard
                         ' Same shortening as on page 4, applied to the restore source folder. With
                         ' the Vista limit of 55, an 80-character path shows as 3 + 4 + 51 = 58
                         ' characters.
-                        i = CInt(IIf(sys_WinVista = True, 55, 35)) 'length of path string in characters
+                        max_path_len = If(sys_WinVista = True, 55, 35)
 
-                        If Len(params.m_restore.m_folder) > i Then
-                            location = Left(params.m_restore.m_folder, 3) & "... " & Right(params.m_restore.m_folder, i - 4)
-                            SendMessage_String(GetDlgItem(hwndDlg, Page_RestoreCompleted_Path_RestoreFrom), WM_SETTEXT, 0, location)
+                        If Len(params.m_restore.m_folder) > max_path_len Then
+                            short_path = Left(params.m_restore.m_folder, 3) & "... " & Right(params.m_restore.m_folder, max_path_len - 4)
+                            SendMessage_String(GetDlgItem(hwndDlg, Page_RestoreCompleted_Path_RestoreFrom), WM_SETTEXT, 0, short_path)
                         Else
                             SendMessage_String(GetDlgItem(hwndDlg, Page_RestoreCompleted_Path_RestoreFrom), WM_SETTEXT, 0, params.m_restore.m_folder)
                         End If
@@ -1568,8 +1568,8 @@ Partial Module ModuleWizard
     ''' </summary>
     Private Function PropSheetProcMy(ByVal hwndDlg As IntPtr, ByVal uMsg As Integer, ByVal lParam As IntPtr) As Integer
 
-        Dim sig() As Integer = New Integer(0) {}
-        Dim sig2() As Short = New Short(0) {}
+        Dim dlgStyle() As Integer = New Integer(0) {}
+        Dim dlgSignature() As Short = New Short(0) {}
 
         Select Case uMsg
 
@@ -1583,18 +1583,16 @@ Partial Module ModuleWizard
                 ' differs. ToInt32 would overflow on a 64-bit address, so each size gets its own
                 ' branch.
                 If IntPtr.Size = 8 Then
-                    Dim ptr1 As New IntPtr(lParam.ToInt64() + 2)
-                    Marshal.Copy(ptr1, sig2, 0, 1)
+                    Marshal.Copy(New IntPtr(lParam.ToInt64() + 2), dlgSignature, 0, 1)
                 Else
-                    Dim ptr1 As New IntPtr(lParam.ToInt32() + 2)
-                    Marshal.Copy(ptr1, sig2, 0, 1)
+                    Marshal.Copy(New IntPtr(lParam.ToInt32() + 2), dlgSignature, 0, 1)
                 End If
 
                 ' In the classic layout the style DWORD is the first field. The whole structure
                 ' can therefore be read, have WS_SYSMENU cleared, and be written back over the
                 ' same memory. fDeleteOld is False because the template memory belongs to the
                 ' caller.
-                If sig2(0) <> -1 Then
+                If dlgSignature(0) <> -1 Then
                     Dim dlg As m_PropertySheet.DLGTEMPLATE = CType(Marshal.PtrToStructure(lParam, GetType(m_PropertySheet.DLGTEMPLATE)), m_PropertySheet.DLGTEMPLATE)
                     dlg.style = (dlg.style And (Not WS_SYSMENU))
                     Marshal.StructureToPtr(dlg, lParam, False)
@@ -1603,17 +1601,15 @@ Partial Module ModuleWizard
                     ' bytes), signature (2), helpID (4) and exStyle (4). Only that one Integer is
                     ' read, masked and written back, so the rest of the template stays as it was.
                     If IntPtr.Size = 8 Then
-                        Dim ptr1 As New IntPtr(lParam.ToInt64() + 12)
-                        Marshal.Copy(ptr1, sig, 0, 1)
+                        Marshal.Copy(New IntPtr(lParam.ToInt64() + 12), dlgStyle, 0, 1)
                     Else
-                        Dim ptr1 As New IntPtr(lParam.ToInt32() + 12)
-                        Marshal.Copy(ptr1, sig, 0, 1)
+                        Marshal.Copy(New IntPtr(lParam.ToInt32() + 12), dlgStyle, 0, 1)
                     End If
-                    sig(0) = (sig(0) And (Not WS_SYSMENU))
+                    dlgStyle(0) = (dlgStyle(0) And (Not WS_SYSMENU))
                     If IntPtr.Size = 8 Then
-                        Marshal.Copy(sig, 0, New IntPtr(lParam.ToInt64() + 12), 1)
+                        Marshal.Copy(dlgStyle, 0, New IntPtr(lParam.ToInt64() + 12), 1)
                     Else
-                        Marshal.Copy(sig, 0, New IntPtr(lParam.ToInt32() + 12), 1)
+                        Marshal.Copy(dlgStyle, 0, New IntPtr(lParam.ToInt32() + 12), 1)
                     End If
                 End If
 
@@ -1657,7 +1653,7 @@ Partial Module ModuleWizard
 
         Dim hwndProgressBar As IntPtr
 
-        Dim strL_backupFolderPath As String
+        Dim backupFolderPath As String
         Dim PrivateKey As String
         Dim LicenseName As String
 
@@ -1671,12 +1667,12 @@ Partial Module ModuleWizard
         End If
 
         'create backup path
-        strL_backupFolderPath = IO.Path.Combine(params.m_backup.m_location, params.m_backup.m_folder)
+        backupFolderPath = IO.Path.Combine(params.m_backup.m_location, params.m_backup.m_folder)
         ' Page 3 has made the folder already and refused a place where it cannot be made. A
         ' failure here is ignored, and the later steps are still attempted.
-        If Not IO.Directory.Exists(strL_backupFolderPath) Then
+        If Not IO.Directory.Exists(backupFolderPath) Then
             Try
-                IO.Directory.CreateDirectory(strL_backupFolderPath)
+                IO.Directory.CreateDirectory(backupFolderPath)
             Catch
 
             End Try
@@ -1697,10 +1693,10 @@ Partial Module ModuleWizard
                 ' Version has to be app_VersionMajor. Page 5 and Action_Restore accept a
                 ' License.ini only when its Version equals the running major version, so a license
                 ' from another major version is never offered for restore.
-                WritePrivateProfileString("License", "Version", app_VersionMajor, IO.Path.Combine(strL_backupFolderPath, "License.ini"))
-                WritePrivateProfileString("License", "SystemID", My7_Get_HardwareIDEx(IO.Path.Combine(path_App, "License.dll"), 2), IO.Path.Combine(strL_backupFolderPath, "License.ini"))
-                WritePrivateProfileString("License", "RegInfo", LicenseName, IO.Path.Combine(strL_backupFolderPath, "License.ini"))
-                WritePrivateProfileString("License", "Key", PrivateKey, IO.Path.Combine(strL_backupFolderPath, "License.ini"))
+                WritePrivateProfileString("License", "Version", app_VersionMajor, IO.Path.Combine(backupFolderPath, "License.ini"))
+                WritePrivateProfileString("License", "SystemID", My7_Get_HardwareIDEx(IO.Path.Combine(path_App, "License.dll"), 2), IO.Path.Combine(backupFolderPath, "License.ini"))
+                WritePrivateProfileString("License", "RegInfo", LicenseName, IO.Path.Combine(backupFolderPath, "License.ini"))
+                WritePrivateProfileString("License", "Key", PrivateKey, IO.Path.Combine(backupFolderPath, "License.ini"))
 
             End If
             ' The license step counts once, whether or not License.ini was written.
@@ -1711,7 +1707,7 @@ Partial Module ModuleWizard
 
             If IO.File.Exists(IO.Path.Combine(path_AppData, "settings.ini")) Then
                 Try
-                    IO.File.Copy(IO.Path.Combine(path_AppData, "settings.ini"), IO.Path.Combine(strL_backupFolderPath, "settings.ini"), True)
+                    IO.File.Copy(IO.Path.Combine(path_AppData, "settings.ini"), IO.Path.Combine(backupFolderPath, "settings.ini"), True)
                 Catch
 
                 End Try
@@ -1720,7 +1716,7 @@ Partial Module ModuleWizard
 
             If IO.File.Exists(IO.Path.Combine(path_AppData, "EmailTemplates.ini")) Then
                 Try
-                    IO.File.Copy(IO.Path.Combine(path_AppData, "EmailTemplates.ini"), IO.Path.Combine(strL_backupFolderPath, "EmailTemplates.ini"), True)
+                    IO.File.Copy(IO.Path.Combine(path_AppData, "EmailTemplates.ini"), IO.Path.Combine(backupFolderPath, "EmailTemplates.ini"), True)
                 Catch
 
                 End Try
@@ -1730,7 +1726,7 @@ Partial Module ModuleWizard
             If IO.Directory.Exists(IO.Path.Combine(path_AppData, "Language")) Then
                 ' Page 5 looks for a Language subfolder inside the backup folder, so this copy has
                 ' to leave the folder itself there and not only its contents.
-                ShellCopyFileFolder(IO.Path.Combine(path_AppData, "Language"), strL_backupFolderPath, False, False, True, True, True, True)
+                ShellCopyFileFolder(IO.Path.Combine(path_AppData, "Language"), backupFolderPath, False, False, True, True, True, True)
             End If
             If hwndProgressBar <> IntPtr.Zero Then SendMessage(hwndProgressBar, PBM_SETPOS, SendMessage(hwndProgressBar, PBM_GETPOS, 0, 0) + 1, 0) 'progress bar
 
@@ -1742,7 +1738,7 @@ Partial Module ModuleWizard
                 ' The .dat file names used here are the ones page 5 and Action_Restore look for,
                 ' and renaming one side stops that item from being detected. A key is saved only
                 ' if it exists, but its progress step counts either way.
-                RegistrySaveKey(HKEY_LOCAL_MACHINE, "SOFTWARE\SolmeNex\T38Console\IncomingMethods", IO.Path.Combine(strL_backupFolderPath, "IncomingMethods_conf.dat"), 0, False, True)
+                RegistrySaveKey(HKEY_LOCAL_MACHINE, "SOFTWARE\SolmeNex\T38Console\IncomingMethods", IO.Path.Combine(backupFolderPath, "IncomingMethods_conf.dat"), 0, False, True)
             End If
             If hwndProgressBar <> IntPtr.Zero Then SendMessage(hwndProgressBar, PBM_SETPOS, SendMessage(hwndProgressBar, PBM_GETPOS, 0, 0) + 1, 0) 'progress bar
 
@@ -1751,7 +1747,7 @@ Partial Module ModuleWizard
         If params.m_backup.m_save_OutgoingMethods = True Or params.m_backup.m_save_All = True Then
 
             If IsRegistryKeyExists(HKEY_LOCAL_MACHINE, "SOFTWARE\SolmeNex\T38Console\OutgoingMethods", False, True) Then
-                RegistrySaveKey(HKEY_LOCAL_MACHINE, "SOFTWARE\SolmeNex\T38Console\OutgoingMethods", IO.Path.Combine(strL_backupFolderPath, "OutgoingMethods_conf.dat"), 0, False, True)
+                RegistrySaveKey(HKEY_LOCAL_MACHINE, "SOFTWARE\SolmeNex\T38Console\OutgoingMethods", IO.Path.Combine(backupFolderPath, "OutgoingMethods_conf.dat"), 0, False, True)
             End If
             If hwndProgressBar <> IntPtr.Zero Then SendMessage(hwndProgressBar, PBM_SETPOS, SendMessage(hwndProgressBar, PBM_GETPOS, 0, 0) + 1, 0) 'progress bar
 
@@ -1760,7 +1756,7 @@ Partial Module ModuleWizard
         If params.m_backup.m_save_Mail2FaxRules = True Or params.m_backup.m_save_All = True Then
 
             If IsRegistryKeyExists(HKEY_LOCAL_MACHINE, "SOFTWARE\SolmeNex\T38Console\Mail2Fax", False, True) Then
-                RegistrySaveKey(HKEY_LOCAL_MACHINE, "SOFTWARE\SolmeNex\T38Console\Mail2Fax", IO.Path.Combine(strL_backupFolderPath, "Mail2Fax_conf.dat"), 0, False, True)
+                RegistrySaveKey(HKEY_LOCAL_MACHINE, "SOFTWARE\SolmeNex\T38Console\Mail2Fax", IO.Path.Combine(backupFolderPath, "Mail2Fax_conf.dat"), 0, False, True)
             End If
             If hwndProgressBar <> IntPtr.Zero Then SendMessage(hwndProgressBar, PBM_SETPOS, SendMessage(hwndProgressBar, PBM_GETPOS, 0, 0) + 1, 0) 'progress bar
 
@@ -1772,7 +1768,7 @@ Partial Module ModuleWizard
             ' folder, which is where page 5 checks for it. Action_Restore copies it back into log.
             If IO.File.Exists(IO.Path.Combine(path_AppData, "log\solmenex.mdb")) Then
                 Try
-                    IO.File.Copy(IO.Path.Combine(path_AppData, "log\solmenex.mdb"), IO.Path.Combine(strL_backupFolderPath, "solmenex.mdb"), True)
+                    IO.File.Copy(IO.Path.Combine(path_AppData, "log\solmenex.mdb"), IO.Path.Combine(backupFolderPath, "solmenex.mdb"), True)
                 Catch
 
                 End Try
@@ -1785,13 +1781,13 @@ Partial Module ModuleWizard
 
             ' The fax, faxout and audioout folders must likewise appear by those names directly in
             ' the backup folder, where page 5 and Action_Restore look for them.
-            If IO.Directory.Exists(IO.Path.Combine(path_AppData, "fax")) Then ShellCopyFileFolder(IO.Path.Combine(path_AppData, "fax"), strL_backupFolderPath, False, False, True, True, True, True)
+            If IO.Directory.Exists(IO.Path.Combine(path_AppData, "fax")) Then ShellCopyFileFolder(IO.Path.Combine(path_AppData, "fax"), backupFolderPath, False, False, True, True, True, True)
             If hwndProgressBar <> IntPtr.Zero Then SendMessage(hwndProgressBar, PBM_SETPOS, SendMessage(hwndProgressBar, PBM_GETPOS, 0, 0) + 1, 0) 'progress bar
 
-            If IO.Directory.Exists(IO.Path.Combine(path_AppData, "faxout")) Then ShellCopyFileFolder(IO.Path.Combine(path_AppData, "faxout"), strL_backupFolderPath, False, False, True, True, True, True)
+            If IO.Directory.Exists(IO.Path.Combine(path_AppData, "faxout")) Then ShellCopyFileFolder(IO.Path.Combine(path_AppData, "faxout"), backupFolderPath, False, False, True, True, True, True)
             If hwndProgressBar <> IntPtr.Zero Then SendMessage(hwndProgressBar, PBM_SETPOS, SendMessage(hwndProgressBar, PBM_GETPOS, 0, 0) + 1, 0) 'progress bar
 
-            If IO.Directory.Exists(IO.Path.Combine(path_AppData, "audioout")) Then ShellCopyFileFolder(IO.Path.Combine(path_AppData, "audioout"), strL_backupFolderPath, False, False, True, True, True, True)
+            If IO.Directory.Exists(IO.Path.Combine(path_AppData, "audioout")) Then ShellCopyFileFolder(IO.Path.Combine(path_AppData, "audioout"), backupFolderPath, False, False, True, True, True, True)
             If hwndProgressBar <> IntPtr.Zero Then SendMessage(hwndProgressBar, PBM_SETPOS, SendMessage(hwndProgressBar, PBM_GETPOS, 0, 0) + 1, 0) 'progress bar
 
         End If
@@ -1892,12 +1888,11 @@ Partial Module ModuleWizard
         Dim version As Integer
         Dim LicenseKey As String
         Dim LicenseKey_Solution As String
-        Dim strL_path_FaxOut As String
-        Dim strL_path_FaxInbox_sip As String
-        Dim strL_path_FaxInbox_h323 As String
-        Dim strL_path_FaxInbox_capi As String
-        Dim strL_path_FaxInbox_g711 As String
-        Dim VersionData As String
+        Dim path_FaxOut As String
+        Dim path_FaxInbox_sip As String
+        Dim path_FaxInbox_h323 As String
+        Dim path_FaxInbox_capi As String
+        Dim path_FaxInbox_g711 As String
         Dim VersionCurrentBD As String
 
         If hwndDlg <> IntPtr.Zero Then
@@ -1947,22 +1942,22 @@ Partial Module ModuleWizard
                 ' is overwritten. They are written back afterwards, so the restored settings keep
                 ' this machine's inbox and outbox folders. If the installed file or a key is
                 ' absent, the defaults under path_AppData are used.
-                strL_path_FaxOut = ReadIni("Send", "SendPath", IO.Path.Combine(path_AppData, "faxout"), IO.Path.Combine(path_AppData, "settings.ini"))
+                path_FaxOut = ReadIni("Send", "SendPath", IO.Path.Combine(path_AppData, "faxout"), IO.Path.Combine(path_AppData, "settings.ini"))
                 ' A trailing backslash is trimmed so each stored path has one form. For example,
                 ' "D:\Faxes\" becomes "D:\Faxes".
-                If Right(strL_path_FaxOut, 1) = "\" Then strL_path_FaxOut = Left(strL_path_FaxOut, Len(strL_path_FaxOut) - 1)
+                If Right(path_FaxOut, 1) = "\" Then path_FaxOut = Left(path_FaxOut, Len(path_FaxOut) - 1)
 
-                strL_path_FaxInbox_sip = ReadIni("Options", "sip-fax-inboxpath", IO.Path.Combine(path_AppData, "fax"), IO.Path.Combine(path_AppData, "settings.ini"))
-                If Right(strL_path_FaxInbox_sip, 1) = "\" Then strL_path_FaxInbox_sip = Left(strL_path_FaxInbox_sip, Len(strL_path_FaxInbox_sip) - 1)
+                path_FaxInbox_sip = ReadIni("Options", "sip-fax-inboxpath", IO.Path.Combine(path_AppData, "fax"), IO.Path.Combine(path_AppData, "settings.ini"))
+                If Right(path_FaxInbox_sip, 1) = "\" Then path_FaxInbox_sip = Left(path_FaxInbox_sip, Len(path_FaxInbox_sip) - 1)
 
-                strL_path_FaxInbox_h323 = ReadIni("Options", "h323-fax-inboxpath", IO.Path.Combine(path_AppData, "fax"), IO.Path.Combine(path_AppData, "settings.ini"))
-                If Right(strL_path_FaxInbox_h323, 1) = "\" Then strL_path_FaxInbox_h323 = Left(strL_path_FaxInbox_h323, Len(strL_path_FaxInbox_h323) - 1)
+                path_FaxInbox_h323 = ReadIni("Options", "h323-fax-inboxpath", IO.Path.Combine(path_AppData, "fax"), IO.Path.Combine(path_AppData, "settings.ini"))
+                If Right(path_FaxInbox_h323, 1) = "\" Then path_FaxInbox_h323 = Left(path_FaxInbox_h323, Len(path_FaxInbox_h323) - 1)
 
-                strL_path_FaxInbox_capi = ReadIni("Options", "capi-fax-inboxpath", IO.Path.Combine(path_AppData, "fax"), IO.Path.Combine(path_AppData, "settings.ini"))
-                If Right(strL_path_FaxInbox_capi, 1) = "\" Then strL_path_FaxInbox_capi = Left(strL_path_FaxInbox_capi, Len(strL_path_FaxInbox_capi) - 1)
+                path_FaxInbox_capi = ReadIni("Options", "capi-fax-inboxpath", IO.Path.Combine(path_AppData, "fax"), IO.Path.Combine(path_AppData, "settings.ini"))
+                If Right(path_FaxInbox_capi, 1) = "\" Then path_FaxInbox_capi = Left(path_FaxInbox_capi, Len(path_FaxInbox_capi) - 1)
 
-                strL_path_FaxInbox_g711 = ReadIni("Options", "capi-g711fax-inboxpath", IO.Path.Combine(path_AppData, "fax"), IO.Path.Combine(path_AppData, "settings.ini"))
-                If Right(strL_path_FaxInbox_g711, 1) = "\" Then strL_path_FaxInbox_g711 = Left(strL_path_FaxInbox_g711, Len(strL_path_FaxInbox_g711) - 1)
+                path_FaxInbox_g711 = ReadIni("Options", "capi-g711fax-inboxpath", IO.Path.Combine(path_AppData, "fax"), IO.Path.Combine(path_AppData, "settings.ini"))
+                If Right(path_FaxInbox_g711, 1) = "\" Then path_FaxInbox_g711 = Left(path_FaxInbox_g711, Len(path_FaxInbox_g711) - 1)
 
                 ' A settings.ini in the 8.3.1 format is converted into the installed file instead
                 ' of being copied over it. Newer files are copied unchanged, and a copy error is
@@ -1979,11 +1974,11 @@ Partial Module ModuleWizard
 
                 ' These writes must follow the copy or conversion above; if they came first, the
                 ' restored file would replace them.
-                WritePrivateProfileString("Send", "SendPath", strL_path_FaxOut, IO.Path.Combine(path_AppData, "settings.ini"))
-                WritePrivateProfileString("Options", "sip-fax-inboxpath", strL_path_FaxInbox_sip, IO.Path.Combine(path_AppData, "settings.ini"))
-                WritePrivateProfileString("Options", "h323-fax-inboxpath", strL_path_FaxInbox_h323, IO.Path.Combine(path_AppData, "settings.ini"))
-                WritePrivateProfileString("Options", "capi-fax-inboxpath", strL_path_FaxInbox_capi, IO.Path.Combine(path_AppData, "settings.ini"))
-                WritePrivateProfileString("Options", "capi-g711fax-inboxpath", strL_path_FaxInbox_g711, IO.Path.Combine(path_AppData, "settings.ini"))
+                WritePrivateProfileString("Send", "SendPath", path_FaxOut, IO.Path.Combine(path_AppData, "settings.ini"))
+                WritePrivateProfileString("Options", "sip-fax-inboxpath", path_FaxInbox_sip, IO.Path.Combine(path_AppData, "settings.ini"))
+                WritePrivateProfileString("Options", "h323-fax-inboxpath", path_FaxInbox_h323, IO.Path.Combine(path_AppData, "settings.ini"))
+                WritePrivateProfileString("Options", "capi-fax-inboxpath", path_FaxInbox_capi, IO.Path.Combine(path_AppData, "settings.ini"))
+                WritePrivateProfileString("Options", "capi-g711fax-inboxpath", path_FaxInbox_g711, IO.Path.Combine(path_AppData, "settings.ini"))
 
             End If
             If hwndProgressBar <> IntPtr.Zero Then SendMessage(hwndProgressBar, PBM_SETPOS, SendMessage(hwndProgressBar, PBM_GETPOS, 0, 0) + 1, 0) 'progress bar
@@ -2083,8 +2078,7 @@ Partial Module ModuleWizard
                 ' upgraded database, before the connection closes.
                 DataBaseConnect()
 
-                VersionData = GetBDVersionOld()
-                UpdateBDOld(VersionData)
+                UpdateBDOld(GetBDVersionOld())
 
                 VersionCurrentBD = GetBDVersion()
                 If VersionCurrentBD = "7.1.1" Or VersionCurrentBD = "7.4.1" Then
@@ -2227,22 +2221,22 @@ Partial Module ModuleWizard
 
         Dim registryKey As IntPtr
         Dim dwDisposition As Integer
-        Dim sA As SECURITY_ATTRIBUTES
+        Dim securityAttributes As SECURITY_ATTRIBUTES
 
         ' RegCreateKeyEx opens the key if it exists and creates it if not, so each key exists
         ' before its access rights are set, even when that item was not restored. The handle is
         ' closed at once because only the key's existence is needed.
-        RegCreateKeyEx(HKEY_LOCAL_MACHINE, "SOFTWARE\SolmeNex\T38Console\IncomingMethods", 0, "", 0, 575, sA, registryKey, dwDisposition)
+        RegCreateKeyEx(HKEY_LOCAL_MACHINE, "SOFTWARE\SolmeNex\T38Console\IncomingMethods", 0, "", 0, 575, securityAttributes, registryKey, dwDisposition)
         RegCloseKey(registryKey)
         ' The path is given in the MACHINE\ form, not as a HKEY_LOCAL_MACHINE handle plus subkey.
         ' It must name the same key as the RegCreateKeyEx call above it.
         DoFullAccessRegistryEntry("MACHINE\SOFTWARE\SolmeNex\T38Console\IncomingMethods")
 
-        RegCreateKeyEx(HKEY_LOCAL_MACHINE, "SOFTWARE\SolmeNex\T38Console\OutgoingMethods", 0, "", 0, 575, sA, registryKey, dwDisposition)
+        RegCreateKeyEx(HKEY_LOCAL_MACHINE, "SOFTWARE\SolmeNex\T38Console\OutgoingMethods", 0, "", 0, 575, securityAttributes, registryKey, dwDisposition)
         RegCloseKey(registryKey)
         DoFullAccessRegistryEntry("MACHINE\SOFTWARE\SolmeNex\T38Console\OutgoingMethods")
 
-        RegCreateKeyEx(HKEY_LOCAL_MACHINE, "SOFTWARE\SolmeNex\T38Console\Mail2Fax", 0, "", 0, 575, sA, registryKey, dwDisposition)
+        RegCreateKeyEx(HKEY_LOCAL_MACHINE, "SOFTWARE\SolmeNex\T38Console\Mail2Fax", 0, "", 0, 575, securityAttributes, registryKey, dwDisposition)
         RegCloseKey(registryKey)
         DoFullAccessRegistryEntry("MACHINE\SOFTWARE\SolmeNex\T38Console\Mail2Fax")
 

@@ -80,15 +80,14 @@ Namespace ADODB
             Dim sb As New System.Text.StringBuilder()
             For k As Integer = 0 To tokens.Count - 1
                 Dim t As String = tokens(k)
-                Dim n1 As Integer = Neighbour(tokens, k, 1)
-                If t.ToUpperInvariant() = "RIGHT" AndAlso n1 >= 0 AndAlso tokens(n1) = "(" Then
+                Dim following As Integer = Neighbour(tokens, k, 1)
+                If t.ToUpperInvariant() = "RIGHT" AndAlso following >= 0 AndAlso tokens(following) = "(" Then
                     ' RIGHT is a keyword to SQLite (RIGHT JOIN), so Jet's RIGHT() is called JET_RIGHT.
                     t = "JET_RIGHT"
                 ElseIf t = "+" Then
-                    Dim p As Integer = Neighbour(tokens, k, -1)
-                    Dim n As Integer = Neighbour(tokens, k, 1)
-                    If (p >= 0 AndAlso (tokens(p).StartsWith("'") OrElse textCallEnd.Contains(p))) OrElse
-                       (n >= 0 AndAlso (tokens(n).StartsWith("'") OrElse (IsTextFunction(tokens(n)) AndAlso Neighbour(tokens, n, 1) >= 0 AndAlso tokens(Neighbour(tokens, n, 1)) = "("))) Then
+                    Dim preceding As Integer = Neighbour(tokens, k, -1)
+                    If (preceding >= 0 AndAlso (tokens(preceding).StartsWith("'") OrElse textCallEnd.Contains(preceding))) OrElse
+                       (following >= 0 AndAlso (tokens(following).StartsWith("'") OrElse (IsTextFunction(tokens(following)) AndAlso Neighbour(tokens, following, 1) >= 0 AndAlso tokens(Neighbour(tokens, following, 1)) = "("))) Then
                         t = "||"
                     End If
                 End If

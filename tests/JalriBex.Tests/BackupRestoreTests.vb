@@ -115,13 +115,13 @@ Public Class BackupRestoreTests
 
             JalriBex.ModuleWizard.Action_Backup()
 
-            Dim b As String = Path.Combine(box.Location, "full")
+            Dim backupFolder As String = Path.Combine(box.Location, "full")
             For Each f As String In {"settings.ini", "EmailTemplates.ini", "Language/ru-RU/T38Backup.ini", "solmenex.mdb", "fax/in.tif", "faxout/sub/out.tif", "audioout/msg.wav", "IncomingMethods_conf.dat", "OutgoingMethods_conf.dat", "Mail2Fax_conf.dat"}
-                Assert.True(File.Exists(Path.Combine(b, f)), f)
+                Assert.True(File.Exists(Path.Combine(backupFolder, f)), f)
             Next
-            Assert.Equal("db" & vbCrLf, File.ReadAllText(Path.Combine(b, "solmenex.mdb")))
+            Assert.Equal("db" & vbCrLf, File.ReadAllText(Path.Combine(backupFolder, "solmenex.mdb")))
             ' All includes the licence, but the licence DLL has no key to give.
-            Assert.False(File.Exists(Path.Combine(b, "License.ini")))
+            Assert.False(File.Exists(Path.Combine(backupFolder, "License.ini")))
         End Using
     End Sub
 

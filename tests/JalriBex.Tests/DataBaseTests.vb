@@ -1,5 +1,5 @@
-' Restoring and upgrading the console database (DESIGN job 10): ModuleDataBase runs through the
-' ADODB/ADOX stand-ins on SQLite files made here in the shapes of the old versions.
+' Restoring and upgrading the console database: ModuleDataBase runs through the ADODB/ADOX
+' stand-ins on SQLite files made here in the shapes of the old versions.
 Public Class DataBaseTests
     Implements IDisposable
 
@@ -64,16 +64,16 @@ Public Class DataBaseTests
     ''' fax_on_demand, 7.1.1 no outbox.receipt_mailto, 7.4.1 no wav_sec; 7.5.1 is current.
     ''' </summary>
     Private Shared Sub MakeDb(ByVal file As String, ByVal version As String)
-        Dim v As Integer = Array.IndexOf(Versions, version)
+        Dim versionIndex As Integer = Array.IndexOf(Versions, version)
         Dim inbox As String = "id INTEGER PRIMARY KEY, fax_file VARCHAR(255), route_to_mail TEXT, mail_format VARCHAR(3), save_to_folder TEXT, save_format VARCHAR(3), print_to TEXT"
         Dim mailout As String = "id INTEGER PRIMARY KEY, fax_file VARCHAR(255), mail_format VARCHAR(3), fax_priority VARCHAR(6)"
         Dim outbox As String = "id INTEGER PRIMARY KEY, fax_file VARCHAR(255)"
-        If v >= 1 Then inbox &= ", mail_cc TEXT, mail_bcc TEXT" : mailout &= ", route_to_mail TEXT, mail_cc TEXT, mail_bcc TEXT"
-        If v >= 3 Then outbox &= ", receipt_mailto TEXT, receipt_cc TEXT, receipt_bcc TEXT, receipt_format VARCHAR(3)"
-        If v >= 4 Then outbox &= ", wav_sec VARCHAR(10), wav_freq VARCHAR(11)" : mailout &= ", wav_sec VARCHAR(10), wav_freq VARCHAR(11)"
+        If versionIndex >= 1 Then inbox &= ", mail_cc TEXT, mail_bcc TEXT" : mailout &= ", route_to_mail TEXT, mail_cc TEXT, mail_bcc TEXT"
+        If versionIndex >= 3 Then outbox &= ", receipt_mailto TEXT, receipt_cc TEXT, receipt_bcc TEXT, receipt_format VARCHAR(3)"
+        If versionIndex >= 4 Then outbox &= ", wav_sec VARCHAR(10), wav_freq VARCHAR(11)" : mailout &= ", wav_sec VARCHAR(10), wav_freq VARCHAR(11)"
         Directory.CreateDirectory(Path.GetDirectoryName(file))
         Sql(file, "CREATE TABLE inbox (" & inbox & "); CREATE TABLE mailout (" & mailout & "); CREATE TABLE outbox (" & outbox & ");" &
-            If(v >= 2, "CREATE TABLE fax_on_demand (ID INTEGER PRIMARY KEY AUTOINCREMENT, fax_file VARCHAR(255));", "") &
+            If(versionIndex >= 2, "CREATE TABLE fax_on_demand (ID INTEGER PRIMARY KEY AUTOINCREMENT, fax_file VARCHAR(255));", "") &
             "INSERT INTO inbox (id, fax_file) VALUES (1, 'D:\Old\fax\a.tif'), (2, 'D:\Old\Fax\sub\e.tif'), (3, 'D:\Old\faxes\f.tif');" &
             "INSERT INTO mailout (id, fax_file) VALUES (1, 'D:\Old\faxout\m.tif');" &
             "INSERT INTO outbox (id, fax_file) VALUES (1, 'D:\Old\faxout\b.tif'), (2, 'D:\Old\audioout\c.wav'), (3, 'D:\Old\FaxOut\d.tif'), (4, 'd.tif');")

@@ -1,5 +1,5 @@
-' The three registry items (DESIGN job 9): backed up to their .dat files, then restored over keys
-' changed since, and converted from the 8.3.1 layout.
+' The three registry items: backed up to their .dat files, then restored over keys changed since,
+' and converted from the 8.3.1 layout.
 Public Class RegistryConversionTests
 
     Private Shared Sub SetValues(ByVal subKey As String, ByVal ParamArray nameValues As Object())
@@ -62,22 +62,22 @@ Public Class RegistryConversionTests
                 Assert.False(WizardSandbox.KeyExists(gone), gone)
             Next
             Assert.Null(Value("IncomingMethods", "Stray"))
-            Dim t As String = "IncomingMethods\Email\1\Templates"
-            Assert.Equal(Tuple.Create(Of Object, Microsoft.Win32.RegistryValueKind)(0, Microsoft.Win32.RegistryValueKind.DWord), Value(t, "IncomingFax_UseDefault"))
-            Assert.Equal("Fax from %CallerID%", Value(t, "IncomingFax_SubjectOK").Item1)
-            Assert.Equal("a" & vbCrLf & "b", Value(t, "IncomingFax_Body").Item1)
-            Assert.Equal("de-DE", Value(t, "IncomingFax_Locale").Item1)
-            Assert.Equal("kept", Value(t, "Other").Item1)
-            Assert.Null(Value(t, "IncomingFaxBuiltIn_SubjectOK"))
+            Dim templates As String = "IncomingMethods\Email\1\Templates"
+            Assert.Equal(Tuple.Create(Of Object, Microsoft.Win32.RegistryValueKind)(0, Microsoft.Win32.RegistryValueKind.DWord), Value(templates, "IncomingFax_UseDefault"))
+            Assert.Equal("Fax from %CallerID%", Value(templates, "IncomingFax_SubjectOK").Item1)
+            Assert.Equal("a" & vbCrLf & "b", Value(templates, "IncomingFax_Body").Item1)
+            Assert.Equal("de-DE", Value(templates, "IncomingFax_Locale").Item1)
+            Assert.Equal("kept", Value(templates, "Other").Item1)
+            Assert.Null(Value(templates, "IncomingFaxBuiltIn_SubjectOK"))
             Assert.Equal("Second", Value("IncomingMethods\Email\2\Templates", "IncomingFax_SubjectOK").Item1)
-            t = "OutgoingMethods\Email\1\Templates"
-            Assert.Equal(1, Value(t, "OutgoingFax_UseDefault").Item1)
-            Assert.Equal(Tuple.Create(Of Object, Microsoft.Win32.RegistryValueKind)("%TEMP%\x", Microsoft.Win32.RegistryValueKind.ExpandString), Value(t, "OutgoingAudio_Body"))
-            Assert.Null(Value(t, "OutgoingFaxBuiltIn_UseDefault"))
-            t = "Mail2Fax\CustomRules\1\Templates"
-            Assert.Equal("err", Value(t, "OutgoingFax_SubjectErr").Item1)
-            Assert.Equal(0, Value(t, "OutgoingAudio_UseDefault").Item1)
-            Assert.Null(Value(t, "OutgoingAudioBuiltIn_UseDefault"))
+            templates = "OutgoingMethods\Email\1\Templates"
+            Assert.Equal(1, Value(templates, "OutgoingFax_UseDefault").Item1)
+            Assert.Equal(Tuple.Create(Of Object, Microsoft.Win32.RegistryValueKind)("%TEMP%\x", Microsoft.Win32.RegistryValueKind.ExpandString), Value(templates, "OutgoingAudio_Body"))
+            Assert.Null(Value(templates, "OutgoingFaxBuiltIn_UseDefault"))
+            templates = "Mail2Fax\CustomRules\1\Templates"
+            Assert.Equal("err", Value(templates, "OutgoingFax_SubjectErr").Item1)
+            Assert.Equal(0, Value(templates, "OutgoingAudio_UseDefault").Item1)
+            Assert.Null(Value(templates, "OutgoingAudioBuiltIn_UseDefault"))
         End Using
     End Sub
 

@@ -1,4 +1,4 @@
-' The 8.3.1 -> 9.1.1 file converters (DESIGN job 8) and the rules they rest on.
+' The 8.3.1 -> 9.1.1 file converters and the rules they rest on.
 Public Class SettingsConversionTests
 
     <Fact>
@@ -70,8 +70,7 @@ Public Class SettingsConversionTests
 
             JalriBex.ModuleUpgradeSettings.ConvertEmailTemplatesIni_8_3_1_To_9_1_1(old, ini)
 
-            Dim bytes As Byte() = File.ReadAllBytes(ini)
-            Assert.Equal("FF-FE", BitConverter.ToString(bytes, 0, 2))
+            Assert.Equal("FF-FE", BitConverter.ToString(File.ReadAllBytes(ini), 0, 2))
             Assert.Equal("0", m_INIfiles.ReadIni("EmailTempl_IncomingFax", "UseDefault", "", ini))
             Assert.Equal("Новый факс от %CallerID%", m_INIfiles.ReadIni("EmailTempl_IncomingFax", "SubjectOK", "", ini))
             Assert.Equal("Line one" & vbCrLf & "Line two", m_INIfiles.ReadIniMultiString("EmailTempl_IncomingFax", "Body", "", ini))
