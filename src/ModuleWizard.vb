@@ -286,19 +286,17 @@ Partial Module ModuleWizard
                 ' branch created, so both tests must stay the same.
                 If sys_WinVista = False Then
 
-                    Dim Font_Page0 As New Drawing.Font("Verdana", 12, FontStyle.Bold)
                     ' ToHfont creates a GDI font owned by the caller. The handle is kept in a
                     ' module field so WM_DESTROY can release it with DeleteObject. Each page has
                     ' its own field, so one page's cleanup cannot delete a font another page still
                     ' uses.
-                    hFontBigBold_Page0 = Font_Page0.ToHfont
+                    hFontBigBold_Page0 = New Drawing.Font("Verdana", 12, FontStyle.Bold).ToHfont
                     SendMessage(GetDlgItem(hwndDlg, Page_Welcome_HeaderTitle), WM_SETFONT, hFontBigBold_Page0, 0)
                     SendMessage_String(GetDlgItem(hwndDlg, Page_Welcome_HeaderTitle), WM_SETTEXT, 0, strL_Page_Welcome_HeaderTitle)
 
                 Else
 
-                    Dim Font_Page0 As New Drawing.Font("Segoe UI", 9)
-                    hFont_Page0 = Font_Page0.ToHfont
+                    hFont_Page0 = New Drawing.Font("Segoe UI", 9).ToHfont
                     SendMessage(GetDlgItem(hwndDlg, Page_Welcome_HeaderSubTitle), WM_SETFONT, hFont_Page0, 0)
                     SendMessage(GetDlgItem(hwndDlg, Page_Welcome_Text_Main), WM_SETFONT, hFont_Page0, 0)
 
@@ -317,7 +315,7 @@ Partial Module ModuleWizard
 
                         SendMessage(GetParent(hwndDlg), PSM_SETWIZBUTTONS, 0, 2)
 
-                    Case PSN_WIZNEXT 'PSN_WIZNEXT
+                    Case PSN_WIZNEXT
                         '------------------------------------------------
 
                         If Len(path_App) = 0 Then
@@ -364,8 +362,7 @@ Partial Module ModuleWizard
 
                 If sys_WinVista = True Then
 
-                    Dim Font_Page1 As New Drawing.Font("Segoe UI", 9)
-                    hFont_Page1 = Font_Page1.ToHfont
+                    hFont_Page1 = New Drawing.Font("Segoe UI", 9).ToHfont
 
                     SendMessage(GetDlgItem(hwndDlg, Page_BackupOrRestore_Text_Main), WM_SETFONT, hFont_Page1, 0)
                     SendMessage(GetDlgItem(hwndDlg, Page_BackupOrRestore_Option_Backup), WM_SETFONT, hFont_Page1, 0)
@@ -431,8 +428,7 @@ Partial Module ModuleWizard
 
                 If sys_WinVista = True Then
 
-                    Dim Font_Page2 As New Drawing.Font("Segoe UI", 9)
-                    hFont_Page2 = Font_Page2.ToHfont
+                    hFont_Page2 = New Drawing.Font("Segoe UI", 9).ToHfont
 
                     SendMessage(GetDlgItem(hwndDlg, Page_BackupOptions_Text_Main), WM_SETFONT, hFont_Page2, 0)
                     SendMessage(GetDlgItem(hwndDlg, Page_BackupOptions_Option_All), WM_SETFONT, hFont_Page2, 0)
@@ -592,8 +588,7 @@ Partial Module ModuleWizard
 
                 If sys_WinVista = True Then
 
-                    Dim Font_Page3 As New Drawing.Font("Segoe UI", 9)
-                    hFont_Page3 = Font_Page3.ToHfont
+                    hFont_Page3 = New Drawing.Font("Segoe UI", 9).ToHfont
 
                     SendMessage(GetDlgItem(hwndDlg, Page_BackupPathAndName_Text_SelectBackupType), WM_SETFONT, hFont_Page3, 0)
                     SendMessage(GetDlgItem(hwndDlg, Page_BackupPathAndName_BackupType_Folder), WM_SETFONT, hFont_Page3, 0)
@@ -647,7 +642,7 @@ Partial Module ModuleWizard
                     ' name, disables the browse button and starts the backup. From then on the
                     ' disabled button marks the running or finished phase, so a later PSN_WIZNEXT
                     ' skips this whole block and the sheet advances normally.
-                    Case PSN_WIZNEXT 'PSN_WIZNEXT
+                    Case PSN_WIZNEXT
                         '------------------------------------------------
 
                         If IsWindowEnabled(GetDlgItem(hwndDlg, Page_BackupPathAndName_ButtonBrowse)) = True Then 'back up phase
@@ -849,8 +844,7 @@ Partial Module ModuleWizard
 
                 If sys_WinVista = False Then
 
-                    Dim Font_Page4 As New Drawing.Font("Verdana", 12, FontStyle.Bold)
-                    hFontBigBold_Page4 = Font_Page4.ToHfont
+                    hFontBigBold_Page4 = New Drawing.Font("Verdana", 12, FontStyle.Bold).ToHfont
 
                     SendMessage(GetDlgItem(hwndDlg, Page_BackupCompleted_HeaderTitle), WM_SETFONT, hFontBigBold_Page4, 0)
 
@@ -858,8 +852,7 @@ Partial Module ModuleWizard
 
                 Else
 
-                    Dim Font_Page4 As New Drawing.Font("Segoe UI", 9)
-                    hFont_Page4 = Font_Page4.ToHfont
+                    hFont_Page4 = New Drawing.Font("Segoe UI", 9).ToHfont
 
                     SendMessage(GetDlgItem(hwndDlg, Page_BackupCompleted_Text_Main), WM_SETFONT, hFont_Page4, 0)
                     SendMessage(GetDlgItem(hwndDlg, Page_BackupCompleted_Text_Location), WM_SETFONT, hFont_Page4, 0)
@@ -960,7 +953,7 @@ Partial Module ModuleWizard
                         SendMessage_String(GetDlgItem(hwndDlg, Page_BackupCompleted_Contents), WM_SETTEXT, 0, txt)
                         '------------------------------------------------
 
-                    Case PSN_WIZFINISH 'PSN_WIZFINISH
+                    Case PSN_WIZFINISH
 
                         ' Explorer opens only on Finish and only if the box is still checked. The
                         ' path is rebuilt with the same Path.Combine that Action_Backup used to
@@ -994,8 +987,7 @@ Partial Module ModuleWizard
 
                 If sys_WinVista = True Then
 
-                    Dim Font_Page5 As New Drawing.Font("Segoe UI", 9)
-                    hFont_Page5 = Font_Page5.ToHfont
+                    hFont_Page5 = New Drawing.Font("Segoe UI", 9).ToHfont
 
                     SendMessage(GetDlgItem(hwndDlg, Page_RestorePath_Text_SelectBackupFolder), WM_SETFONT, hFont_Page5, 0)
                     SendMessage(GetDlgItem(hwndDlg, Page_RestorePath_Path_BackupFolder), WM_SETFONT, hFont_Page5, 0)
@@ -1022,7 +1014,7 @@ Partial Module ModuleWizard
 
                         SendMessage(GetParent(hwndDlg), PSM_SETWIZBUTTONS, 0, 3)
 
-                    Case PSN_WIZNEXT 'PSN_WIZNEXT
+                    Case PSN_WIZNEXT
                         '------------------------------------------------
 
                         Dim LicenseKey As String
@@ -1109,7 +1101,7 @@ Partial Module ModuleWizard
                         End If
                         '------------------------------------------------
 
-                    Case PSN_WIZBACK 'PSN_WIZBACK
+                    Case PSN_WIZBACK
                         '------------------------------------------------
                         SetWindowLong(hwndDlg, DWL_MSGRESULT, IDD_BACKUPOROPTIONS)
                         ' Back is redirected to the backup-or-restore choice. Page 1 jumped here
@@ -1172,8 +1164,7 @@ Partial Module ModuleWizard
 
                 If sys_WinVista = True Then
 
-                    Dim Font_Page6 As New Drawing.Font("Segoe UI", 9)
-                    hFont_Page6 = Font_Page6.ToHfont
+                    hFont_Page6 = New Drawing.Font("Segoe UI", 9).ToHfont
 
                     SendMessage(GetDlgItem(hwndDlg, Page_RestoreOptions_Text_Main), WM_SETFONT, hFont_Page6, 0)
                     SendMessage(GetDlgItem(hwndDlg, Page_RestoreOptions_Option_LicenseKey), WM_SETFONT, hFont_Page6, 0)
@@ -1293,7 +1284,7 @@ Partial Module ModuleWizard
                             SendMessage(GetDlgItem(hwndDlg, Page_RestoreOptions_Option_ReceivedFaxes), BM_SETCHECK, 0, 0)
                         End If
 
-                    Case PSN_WIZNEXT 'PSN_WIZNEXT
+                    Case PSN_WIZNEXT
 
                         ' The enabled state of Text_Main is this page's phase flag. The block
                         ' below disables it when the restore starts, so a later PSN_WIZNEXT skips
@@ -1377,8 +1368,7 @@ Partial Module ModuleWizard
 
                 If sys_WinVista = False Then
 
-                    Dim Font_Page7 As New Drawing.Font("Verdana", 12, FontStyle.Bold)
-                    hFontBigBold_Page7 = Font_Page7.ToHfont
+                    hFontBigBold_Page7 = New Drawing.Font("Verdana", 12, FontStyle.Bold).ToHfont
 
                     SendMessage(GetDlgItem(hwndDlg, Page_RestoreCompleted_HeaderTitle), WM_SETFONT, hFontBigBold_Page7, 0)
 
@@ -1386,8 +1376,7 @@ Partial Module ModuleWizard
 
                 Else
 
-                    Dim Font_Page7 As New Drawing.Font("Segoe UI", 9)
-                    hFont_Page7 = Font_Page7.ToHfont
+                    hFont_Page7 = New Drawing.Font("Segoe UI", 9).ToHfont
 
                     SendMessage(GetDlgItem(hwndDlg, Page_RestoreCompleted_Text_Main), WM_SETFONT, hFont_Page7, 0)
                     SendMessage(GetDlgItem(hwndDlg, Page_RestoreCompleted_Text_RestoreFrom), WM_SETFONT, hFont_Page7, 0)
@@ -1492,16 +1481,14 @@ Partial Module ModuleWizard
 
                 If sys_WinVista = False Then
 
-                    Dim Font_Page8 As New Drawing.Font("Verdana", 12, FontStyle.Bold)
-                    hFontBigBold_Page8 = Font_Page8.ToHfont
+                    hFontBigBold_Page8 = New Drawing.Font("Verdana", 12, FontStyle.Bold).ToHfont
 
                     SendMessage(GetDlgItem(hwndDlg, Page_CannotContinue_HeaderTitle), WM_SETFONT, hFontBigBold_Page8, 0)
                     SendMessage_String(GetDlgItem(hwndDlg, Page_CannotContinue_HeaderTitle), WM_SETTEXT, 0, strL_Page_CannotContinue_HeaderTitle)
 
                 Else
 
-                    Dim Font_Page8 As New Drawing.Font("Segoe UI", 9)
-                    hFont_Page8 = Font_Page8.ToHfont
+                    hFont_Page8 = New Drawing.Font("Segoe UI", 9).ToHfont
 
                     SendMessage(GetDlgItem(hwndDlg, Page_CannotContinue_Text_Main), WM_SETFONT, hFont_Page8, 0)
                     SendMessage(GetDlgItem(hwndDlg, Page_CannotContinue_Path_FoundSolmeNexVersion), WM_SETFONT, hFont_Page8, 0)

@@ -102,7 +102,7 @@ Partial Module ModuleWizard
         DlgProc8 = AddressOf IntPage8DlgProc
 
         Dim procs() As m_CommonDialog.DialogProc = {DlgProc0, DlgProc1, DlgProc2, DlgProc3, DlgProc4, DlgProc5, DlgProc6, DlgProc7, DlgProc8}
-        Dim templates() As Integer = {CInt(IIf(sys_WinVista, IDD_WELCOME, IDD_WELCOMEnoVista)), IDD_BACKUPOROPTIONS, IDD_BACKUP_MY, IDD_BACKUPPATHANDNAME, IDD_BACKUPCOMPLETED, IDD_RESTOREPATH, IDD_RESTOREOPTIONS, IDD_RESTORECOMPLETED, CInt(IIf(sys_WinVista, IDD_CANNOTCONTINUE, IDD_CANNOTCONTINUENoVista))}
+        Dim templates() As Integer = {If(sys_WinVista, IDD_WELCOME, IDD_WELCOMEnoVista), IDD_BACKUPOROPTIONS, IDD_BACKUP_MY, IDD_BACKUPPATHANDNAME, IDD_BACKUPCOMPLETED, IDD_RESTOREPATH, IDD_RESTOREOPTIONS, IDD_RESTORECOMPLETED, If(sys_WinVista, IDD_CANNOTCONTINUE, IDD_CANNOTCONTINUENoVista)}
         Dim titles() As IntPtr = {ptr_Page_Welcome_HeaderTitle, ptr_Page_BackupOrRestore_HeaderTitle, ptr_Page_BackupOptions_HeaderTitle, ptr_Page_BackupPathAndName_HeaderTitle, ptr_Page_BackupCompleted_HeaderTitle, ptr_Page_RestorePath_HeaderTitle, ptr_Page_RestoreOptions_HeaderTitle, ptr_Page_RestoreCompleted_HeaderTitle, ptr_Page_CannotContinue_HeaderTitle}
         Dim subTitles() As IntPtr = {IntPtr.Zero, ptr_Page_BackupOrRestore_HeaderSubTitle, ptr_Page_BackupOptions_HeaderSubTitle, ptr_Page_BackupPathAndName_HeaderSubTitle, IntPtr.Zero, ptr_Page_RestorePath_HeaderSubTitle, ptr_Page_RestoreOptions_HeaderSubTitle, IntPtr.Zero, IntPtr.Zero}
 
